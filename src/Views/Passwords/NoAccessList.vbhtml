@@ -1,0 +1,6 @@
+@Code
+    ViewBag.Title = "No access"
+End Code
+<h1>No access</h1>
+<p>You do not have mobile access to this password list.</p>
+<p><a href="/Home/Index">Password lists</a></p>
