@@ -26,7 +26,7 @@ background() { # name command...
 }
 
 stop
-mkdir -p "$RUN/certs" "$RUN/maildir"
+mkdir -p "$RUN/certs" "$RUN/maildir/tmp" "$RUN/maildir/new" "$RUN/maildir/cur"
 for project in src/PasswordstateMobile.vbproj stubs/SqlServer/SqlServer.vbproj stubs/Services/Services.vbproj; do
     dotnet build "$project" -nologo -v q > "$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }
 done
@@ -43,7 +43,7 @@ wait_port 127.0.0.1 14330 sqlserver
 [ $new_db = 1 ] && sqlite3 "$RUN/passwordstate.db" "INSERT INTO AuthorisedWebServers (WebServerName) VALUES ('$(hostname)');"
 
 background services mono stubs/Services/bin/Services.exe 8085 stubs/Services/data
-background smtp python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$RUN/maildir"
+background smtp /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$RUN/maildir"
 background fastcgi fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000
 sed -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" host/nginx.conf > "$RUN/nginx.conf"
 nginx -c "$RUN/nginx.conf"

@@ -7,5 +7,5 @@ End Class
 Public Class FilterDescription
     Public Property field As String
     Public Property [operator] As String
-    Public Property value As Object
+    Public Property value As String
 End Class

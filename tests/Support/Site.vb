@@ -84,6 +84,12 @@ Public Module Db
         End Using
     End Function
 
+    ''' <summary>Puts the settings row back to the schema's defaults.</summary>
+    Public Sub ResetSettings()
+        Exec("DELETE FROM SystemSettings")
+        Exec("INSERT INTO SystemSettings DEFAULT VALUES")
+    End Sub
+
     ''' <summary>Sets one SystemSettings column; the site reloads the settings on GET /Account/Login.</summary>
     Public Sub Setting(ByVal column As String, ByVal value As Object)
         Exec("UPDATE SystemSettings SET " & column & " = @p0", value)
