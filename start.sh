@@ -42,8 +42,13 @@ background sqlserver mono stubs/SqlServer/bin/SqlServer.exe 14330 "$RUN/password
 wait_port 127.0.0.1 14330 sqlserver
 [ $new_db = 1 ] && sqlite3 "$RUN/passwordstate.db" "INSERT INTO AuthorisedWebServers (WebServerName) VALUES ('$(hostname)');"
 
+# SafeNet service URLs (primary, fail-over) in Mono's emulated registry, read by stubs/CRYPTOCard
+reg="${MONO_REGISTRY_PATH:-/etc/mono/registry}/LocalMachine/software/cryptocard/blackshield id/bsidapi"
+mkdir -p "$reg" && printf '<values>\n<value name="ServiceURL" type="string">http://127.0.0.1:8085/safenet</value>\n<value name="ServiceURL2" type="string">http://127.0.0.1:8085/safenet-failover</value>\n</values>\n' > "$reg/values.xml"
+
 background services mono stubs/Services/bin/Services.exe 8085 stubs/Services/data
 background smtp /usr/bin/python3 -m aiosmtpd -n -l 127.0.0.1:2525 -c aiosmtpd.handlers.Mailbox "$RUN/maildir"
+stubs/freeradius/start.sh || exit 1
 background fastcgi fastcgi-mono-server4 /applications=/:"$ROOT/src" /socket=tcp:127.0.0.1:9000
 sed -e "s|@ROOT@|$ROOT|g" -e "s|@RUN@|$RUN|g" host/nginx.conf > "$RUN/nginx.conf"
 nginx -c "$RUN/nginx.conf"

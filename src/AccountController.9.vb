@@ -269,7 +269,7 @@ Partial Public Class AccountController
         Dim RADIUSAuthenticated As Boolean = False
 
         Dim RADIUSSecret As String = Session("RADIUSSecret")
-        Dim LocalIP As String = Dns.GetHostEntry(Dns.GetHostName()).AddressList(1).ToString
+        Dim LocalIP As String = Dns.GetHostEntry(Dns.GetHostName()).AddressList.First(Function(a) a.AddressFamily = Sockets.AddressFamily.InterNetwork).ToString
         Dim RADIUSServerIP As String = Session("RADIUSServerIP")
         Dim RADIUSServerPort As String = Session("RADIUSServerPort")
         Dim RADIUSSendTimeout As String = CInt(Session("RADIUSSendTimeout") * 1000)
