@@ -31,11 +31,11 @@ for project in src/PasswordstateMobile.vbproj stubs/SqlServer/SqlServer.vbproj s
     dotnet build "$project" -nologo -v q > "$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }
 done
 
-if [ ! -f "$RUN/certs/standin.crt" ]; then
-    openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=127.0.0.1 -addext subjectAltName=IP:127.0.0.1 \
-        -keyout "$RUN/certs/standin.key" -out "$RUN/certs/standin.crt" 2>/dev/null
-    cert-sync --quiet "$RUN/certs/standin.crt"
-fi
+# the stand-ins' TLS certificate (nginx on 8443); cert-sync replaces Mono's store, so it gets the system roots too
+[ -f "$RUN/certs/standin.crt" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=127.0.0.1 \
+    -addext subjectAltName=IP:127.0.0.1 -keyout "$RUN/certs/standin.key" -out "$RUN/certs/standin.crt" 2>/dev/null
+cat /etc/ssl/certs/ca-certificates.crt "$RUN/certs/standin.crt" > "$RUN/certs/mono-trust.crt"
+cert-sync --quiet "$RUN/certs/mono-trust.crt"
 
 new_db=0; [ -f "$RUN/passwordstate.db" ] || new_db=1
 background sqlserver mono stubs/SqlServer/bin/SqlServer.exe 14330 "$RUN/passwordstate.db" src/Database/Schema.sql

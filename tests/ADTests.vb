@@ -6,6 +6,7 @@ Public Class ADTests
     Private Const Incorrect = "Incorrect Login Details. Please try again."
 
     Public Sub New()
+        Db.ResetSettings()
         Db.Setting("MobileAuthenticationOption", 1)
         Db.Setting("SiteURL", "http://127.0.0.1:8085")
         Db.Exec("DELETE FROM ADDomains WHERE ADDomainNetBIOS IN ('ACME', 'ACMESALES')")

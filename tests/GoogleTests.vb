@@ -18,6 +18,7 @@ Public Class GoogleTests
     End Function
 
     Public Sub New()
+        Db.ResetSettings()
         Db.AddUser("H4\google")
         Db.Exec("UPDATE UserAccounts SET GoogleTFSecretKey = @p0 WHERE UserID = 'H4\google'", Secrets.Encrypt("salt¿" & Convert.ToBase64String(Key)))
         Db.AddUser("H4\nokey")

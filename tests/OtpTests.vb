@@ -3,6 +3,10 @@
 Public Class OtpTests
     Private Const Base32Key As String = "GEZDGNBVGY3TQOJQGEZDGNBVGY3TQOJQ" ' the base32 text of GoogleTests' key
 
+    Public Sub New()
+        Db.ResetSettings()
+    End Sub
+
     Private Shared Sub AddOtpUser(ByVal userID As String, ByVal otpType As Integer, Optional ByVal key As String = Base32Key)
         Db.AddUser(userID)
         Db.Exec("UPDATE UserAccounts SET OTPSecretKey = @p0, OTPType = @p1, TOTPTimeStep = 30, TOTPClockDrift = 0, HOTPUserCounter = 5, HOTPOTPDigits = 6 WHERE UserID = @p2",

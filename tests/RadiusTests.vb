@@ -2,6 +2,7 @@
 ''' freeradius (stubs/freeradius: user radiususer, password radpass, secret radsecret).</summary>
 Public Class RadiusTests
     Public Sub New()
+        Db.ResetSettings()
         Db.AddUser("H4\radius")
         Db.Exec("UPDATE UserAccounts SET RADIUSUserName = 'radiususer' WHERE UserID = 'H4\radius'")
         Db.Setting("RADIUSServerPort", 1812)

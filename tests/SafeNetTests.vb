@@ -9,6 +9,7 @@ Public Class SafeNetTests
     Private Const RegistryKeyName = "SOFTWARE\CRYPTOCard\BlackShield ID\BSIDAPI"
 
     Public Sub New()
+        Db.ResetSettings()
         Db.Setting("MobileAuthenticationOption", 6)
         For Each userID In {"H2\adams", "H2\baker", "ACME\evans"}
             Db.AddUser(userID)

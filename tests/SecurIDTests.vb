@@ -7,6 +7,7 @@ Public Class SecurIDTests
     Private Const Incorrect = "Incorrect Login Details. Please try again."
 
     Public Sub New()
+        Db.ResetSettings()
         Db.Setting("MobileAuthenticationOption", 9)
         Db.Setting("SiteURL", "http://127.0.0.1:8085")
         For Each userID In {"H2\adams", "H2\baker", "H2\clark", "ACME\dixon"}

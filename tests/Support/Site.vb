@@ -84,10 +84,11 @@ Public Module Db
         End Using
     End Function
 
-    ''' <summary>Puts the settings row back to the schema's defaults.</summary>
+    ''' <summary>Puts the settings row back to the schema's defaults, and has the site reload them.</summary>
     Public Sub ResetSettings()
         Exec("DELETE FROM SystemSettings")
         Exec("INSERT INTO SystemSettings DEFAULT VALUES")
+        Call New SiteClient().Get("/Account/Login")
     End Sub
 
     ''' <summary>Sets one SystemSettings column; the site reloads the settings on GET /Account/Login.</summary>

@@ -1,0 +1,5 @@
+@Code
+    ViewBag.Title = "Duo sign-in"
+    ViewData("DuoUserName") = Session("DuoUserName")
+End Code
+@Html.Partial("Duo")
