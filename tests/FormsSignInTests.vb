@@ -51,11 +51,23 @@ Public Class FormsSignInTests
     End Sub
 
     <Fact>
-    Public Sub FirstStepRefusalsAndTheAdFirstStep()
+    Public Sub FirstStepRefusals()
         Dim client = Start(10, True)
         Assert.Equal("Incorrect Login Details. Please try again.", client.PostJson("/Account/FormLogin", "UserID", "formuser", "Password", "wrong")("Message"))
         Assert.Equal("Password cannot be blank.", client.PostJson("/Account/FormLogin", "UserID", "formuser", "Password", "")("Message"))
-        Assert.Contains("/Account/LoginADPost", Start(10, False).Get("/Account/Login"))
+    End Sub
+
+    <Fact>
+    Public Sub TwoStepActiveDirectoryThenMobilePin()
+        Dim client = Start(10, False)
+        Db.AddUser("ACME\evans", pin:="8642")
+        Assert.Contains("/Account/LoginADPost", client.Get("/Account/Login"))
+        Assert.Equal("Incorrect Login Details. Please try again.", client.PostJson("/Account/LoginADPost", "UserID", "ACME\evans", "Password", "wrong")("Message"))
+        Assert.True(client.PostJson("/Account/LoginADPost", "UserID", "ACME\evans", "Password", "Directory-Pass5")("Success"))
+        Assert.Contains("value=""ACME\evans""", client.Get("/Account/LoginMobile"))
+        Assert.True(client.PostJson("/Account/LoginMobilePost", "UserID", "ACME\evans", "PinNumber", "8642")("Success"))
+        client.Get("/Home/Index")
+        Assert.Equal(200, client.StatusCode)
     End Sub
 
     <Fact>
