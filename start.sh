@@ -37,10 +37,10 @@ done
 cat /etc/ssl/certs/ca-certificates.crt "$RUN/certs/standin.crt" > "$RUN/certs/mono-trust.crt"
 cert-sync --quiet "$RUN/certs/mono-trust.crt"
 
-new_db=0; [ -f "$RUN/passwordstate.db" ] || new_db=1
-background sqlserver mono stubs/SqlServer/bin/SqlServer.exe 14330 "$RUN/passwordstate.db" src/Database/Schema.sql
+new_db=0; [ -f "$RUN/vault.db" ] || new_db=1
+background sqlserver mono stubs/SqlServer/bin/SqlServer.exe 14330 "$RUN/vault.db" src/Database/Schema.sql
 wait_port 127.0.0.1 14330 sqlserver
-[ $new_db = 1 ] && sqlite3 "$RUN/passwordstate.db" "INSERT INTO AuthorisedWebServers (WebServerName) VALUES ('$(hostname)');"
+[ $new_db = 1 ] && sqlite3 "$RUN/vault.db" "INSERT INTO AuthorisedWebServers (WebServerName) VALUES ('$(hostname)');"
 
 # SafeNet service URLs (primary, fail-over) in Mono's emulated registry, read by stubs/CRYPTOCard
 reg="${MONO_REGISTRY_PATH:-/etc/mono/registry}/LocalMachine/software/cryptocard/blackshield id/bsidapi"

@@ -21,7 +21,7 @@ Public Class EmailPinTests
         Dim client = Start()
         client.PostJson("/Account/InitiateEmailPinCode", "UserID", "mailuser")
         Dim message = Mail.WaitFor("mailuser@example.test")
-        Dim pin = Regex.Match(message, "Subject: Passwordstate Temporary Pin Code - (\d+)").Groups(1).Value
+        Dim pin = Regex.Match(message, "Subject: \w+ Temporary Pin Code - (\d+)").Groups(1).Value
         Assert.Equal(6, pin.Length)
         Assert.Equal("Incorrect Login Details. Please try again.", client.PostJson("/Account/LoginTempPinCode", "UserID", "mailuser", "PinNumber", "000000x")("Message"))
         Dim answer = client.PostJson("/Account/LoginTempPinCode", "UserID", "mailuser", "PinNumber", pin)

@@ -68,7 +68,7 @@ End Class
 
 ''' <summary>The stand-in database, reached as the site reaches it.</summary>
 Public Module Db
-    Public Const ConnectionString As String = "Data Source=127.0.0.1,14330;Initial Catalog=Passwordstate;User ID=sa;Password=standin;"
+    Public Const ConnectionString As String = "Data Source=127.0.0.1,14330;Initial Catalog=Vault;User ID=sa;Password=standin;"
 
     Public Function Exec(ByVal sql As String, ParamArray args() As Object) As Integer
         Using conn As New SqlConnection(ConnectionString)
