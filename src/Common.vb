@@ -100,17 +100,11 @@ Public Module Common
     End Function
 
     Public Sub AddAuditing(ByVal Activity As String, ByVal Description As String, ByVal PasswordListID As Integer, ByVal PasswordID As Integer, ByVal Priority As Integer)
-        Dim context = HttpContext.Current
-        Dim userID As Object = Nothing, name As Object = Nothing
-        If context IsNot Nothing AndAlso context.Session IsNot Nothing Then
-            userID = Session("UserID")
-            name = Trim(Session("FirstName") & " " & Session("Surname"))
-        End If
         Query("INSERT INTO [Auditing] (DateTime, UserID, Name, Activity, Description, PasswordListID, PasswordID, IPAddress, Priority) " &
               "VALUES (@DateTime, @UserID, @Name, @Activity, @Description, @PasswordListID, @PasswordID, @IPAddress, @Priority)",
-              "@DateTime", GetCurrentDateTime().ToString("yyyy-MM-dd HH:mm:ss"), "@UserID", userID, "@Name", name, "@Activity", Activity,
-              "@Description", Description, "@PasswordListID", PasswordListID, "@PasswordID", PasswordID,
-              "@IPAddress", If(context IsNot Nothing, GetIPAddress(), ""), "@Priority", Priority)
+              "@DateTime", GetCurrentDateTime().ToString("yyyy-MM-dd HH:mm:ss"), "@UserID", Session("UserID"), "@Name", Trim(Session("FirstName") & " " & Session("Surname")),
+              "@Activity", Activity, "@Description", Description, "@PasswordListID", PasswordListID, "@PasswordID", PasswordID,
+              "@IPAddress", GetIPAddress(), "@Priority", Priority)
     End Sub
 
     ''' <summary>Mails the failed sign-in alert to the addresses in FailedLoginAlertEmail (";"-separated), when a mail server is set.</summary>
