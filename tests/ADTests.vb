@@ -19,8 +19,7 @@ Public Class ADTests
     End Sub
 
     Private Function SignIn(userID As String, password As String) As Dictionary(Of String, Object)
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Return site.PostJson("/Account/LoginAD", "UserID", userID, "Password", password)
     End Function
 

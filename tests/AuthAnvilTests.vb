@@ -30,8 +30,7 @@ Public Class AuthAnvilTests
 
     <Fact>
     Public Sub RightPasscodeSignsIn()
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Dim answer = site.PostJson("/Account/LoginAuthAnvil", "Username", "aa.user", "Passcode", Token())
         Assert.True(answer("Success"))
         Assert.Equal("/Home/Index", answer("ReturnFlag"))
@@ -40,8 +39,7 @@ Public Class AuthAnvilTests
 
     <Fact>
     Public Sub WrongUsedOrBlankPasscodeAndUnknownUserAreRefused()
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Dim passcode = Token()
         Assert.Equal(Incorrect, Message(site, "aa.user", "000000x"))
         Assert.Contains("The AuthAnvil Username or Passcode entered was incorrect.", Db.LastAudit())
@@ -55,8 +53,7 @@ Public Class AuthAnvilTests
     <Fact>
     Public Sub MissingOrStoppedServiceIsRefused()
         Db.Setting("AuthAnvilURL", "")
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Assert.Equal("AuthAnvil URL not specified.", Message(site, "aa.user", "123456"))
         Db.Setting("AuthAnvilURL", "https://127.0.0.1:8079/authanvil/TokenValidator.asmx")
         site.Get("/Account/Login")

@@ -19,8 +19,7 @@ Public Class DuoTests
     End Sub
 
     Private Shared Function NewSite() As SiteClient
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Return site
     End Function
 

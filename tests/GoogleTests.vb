@@ -47,8 +47,7 @@ Public Class GoogleTests
     <Fact>
     Public Sub RefusesBlankFieldsAndUnknownUsers()
         Db.Setting("FormsBasedAuthentication", 0)
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Assert.Equal("UserID cannot be blank.", SignIn(site, "", "123456")("Message"))
         Assert.Equal("Code cannot be blank.", SignIn(site, "H4\google", "")("Message"))
         Assert.Equal("Incorrect Login Details. Please try again.", SignIn(site, "nobody", "123456")("Message"))

@@ -60,8 +60,7 @@ Public Class OtpTests
     <Fact>
     Public Sub RefusesBlankFieldsAndUnknownUsers()
         Db.Setting("FormsBasedAuthentication", 0)
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Assert.Equal("UserID cannot be blank.", SignIn(site, "", "123456")("Message"))
         Assert.Equal("Password cannot be blank.", SignIn(site, "H4\totp", "")("Message"))
         Assert.Equal("Incorrect Login Details. Please try again.", SignIn(site, "nobody", "123456")("Message"))

@@ -34,8 +34,7 @@ Public Class PasswordTests
         Db.Exec("INSERT INTO Passwords (PasswordListID, Title) VALUES (@p0, 'Other Guest')", ListGuest)
         Db.Exec("INSERT INTO PasswordsACL (PasswordID, UserID, Permissions) VALUES (@p0, 'listuser', 'V')", PasswordID("Guest Wifi"))
         Db.Exec("INSERT INTO PasswordListColumnSettings (PasswordListID, UserName_Settings, Notes_Settings, GenericField1_Settings, GenericField2_Settings) VALUES (@p0, 'True', 'False', 'True;;Serial;;;;;', 'False;;Secret;;;;;')", ListA)
-        Dim client As New SiteClient()
-        client.Get("/Account/Login")
+        Dim client = SiteClient.Opened()
         Assert.True(client.PostJson("/Account/Login", "UserID", "listuser", "PinNumber", "1357")("Success"))
         Return client
     End Function

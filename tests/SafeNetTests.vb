@@ -18,11 +18,7 @@ Public Class SafeNetTests
     End Sub
 
     Private Function SignIn(userName As String, passcode As String, Optional site As SiteClient = Nothing) As Dictionary(Of String, Object)
-        If site Is Nothing Then
-            site = New SiteClient()
-            site.Get("/Account/Login")
-        End If
-        Return site.PostJson("/Account/LoginSafeNet", "Username", userName, "Passcode", passcode)
+        Return If(site, SiteClient.Opened()).PostJson("/Account/LoginSafeNet", "Username", userName, "Passcode", passcode)
     End Function
 
     ' Points the named servers at a closed port while signing in, then puts the URLs back.

@@ -18,11 +18,7 @@ Public Class SecurIDTests
     End Sub
 
     Private Function SignIn(userName As String, passcode As String, Optional site As SiteClient = Nothing) As Dictionary(Of String, Object)
-        If site Is Nothing Then
-            site = New SiteClient()
-            site.Get("/Account/Login")
-        End If
-        Return site.PostJson("/Account/LoginSecurID", "Username", userName, "Passcode", passcode)
+        Return If(site, SiteClient.Opened()).PostJson("/Account/LoginSecurID", "Username", userName, "Passcode", passcode)
     End Function
 
     <Fact>
@@ -52,8 +48,7 @@ Public Class SecurIDTests
 
     <Fact>
     Public Sub NextCodeTokenNeedsTheNextPasscode()
-        Dim site As New SiteClient()
-        site.Get("/Account/Login")
+        Dim site = SiteClient.Opened()
         Assert.Equal("Failure - Next passcode is required. Try Again", SignIn("sid.baker", "5678200001", site)("Message"))
         Assert.True(SignIn("sid.baker", "5678200002", site)("Success"))
     End Sub
@@ -71,8 +66,7 @@ Public Class SecurIDTests
     Public Sub StoppedApiFailsTheRequest()
         Db.Setting("SiteURL", "http://127.0.0.1:8079")
         Try
-            Dim site As New SiteClient()
-            site.Get("/Account/Login")
+            Dim site = SiteClient.Opened()
             Assert.Contains("SocketException", site.Post("/Account/LoginSecurID", "Username", "sid.adams", "Passcode", "1234100003"))
             Assert.Equal(500, site.StatusCode)
         Finally

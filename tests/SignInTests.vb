@@ -39,8 +39,7 @@ Public Class SignInTests
         Db.Exec("INSERT INTO ADDomains (ADDomainNetBIOS, DefaultDomain) VALUES ('CORP', 1)")
         Db.AddUser("CORP\pinuser", pin:="4321")
         For Each userID In {"CORP\pinuser", "pinuser"}
-            Dim client As New SiteClient()
-            client.Get("/Account/Login")
+            Dim client = SiteClient.Opened()
             Dim answer = client.PostJson("/Account/Login", "UserID", userID, "PinNumber", "4321")
             Assert.True(answer("Success"), CStr(answer("Message")))
             Assert.Equal("/Home/Index", answer("ReturnFlag"))
@@ -54,8 +53,7 @@ Public Class SignInTests
     Public Sub PinSignInRefusalsAreAuditedAndLockOut()
         Page(Sub() Db.Setting("MobileBrutForceAttempts", 4))
         Db.AddUser("CORP\pinuser", pin:="4321")
-        Dim client As New SiteClient()
-        client.Get("/Account/Login")
+        Dim client = SiteClient.Opened()
         Assert.Equal("UserID cannot be blank.", client.PostJson("/Account/Login", "UserID", "", "PinNumber", "1")("Message"))
         Assert.Equal("Pin Number cannot be blank.", client.PostJson("/Account/Login", "UserID", "CORP\pinuser", "PinNumber", "")("Message"))
         Assert.Equal("Incorrect Login Details. Please try again.", client.PostJson("/Account/Login", "UserID", "CORP\pinuser", "PinNumber", "1111")("Message"))
@@ -71,8 +69,7 @@ Public Class SignInTests
     Public Sub MaintenanceModeRefusesSignIn()
         Page(Sub() Db.Setting("MaintenanceModeUserID", "admin"))
         Db.AddUser("CORP\pinuser", pin:="4321")
-        Dim client As New SiteClient()
-        client.Get("/Account/Login")
+        Dim client = SiteClient.Opened()
         Assert.Equal("Maintenance Mode Enabled", client.PostJson("/Account/Login", "UserID", "CORP\pinuser", "PinNumber", "4321")("Message"))
     End Sub
 

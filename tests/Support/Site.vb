@@ -14,6 +14,13 @@ Public Class SiteClient
     Public Property StatusCode As Integer
     Public Property Location As String
 
+    ''' <summary>A new visitor that has opened the sign-in page, so the site has reloaded the settings.</summary>
+    Public Shared Function Opened() As SiteClient
+        Dim client As New SiteClient()
+        client.Get("/Account/Login")
+        Return client
+    End Function
+
     Public Function [Get](ByVal path As String) As String
         Return Send(path, Nothing)
     End Function
@@ -88,7 +95,7 @@ Public Module Db
     Public Sub ResetSettings()
         Exec("DELETE FROM SystemSettings")
         Exec("INSERT INTO SystemSettings DEFAULT VALUES")
-        Call New SiteClient().Get("/Account/Login")
+        SiteClient.Opened()
     End Sub
 
     ''' <summary>Sets one SystemSettings column; the site reloads the settings on GET /Account/Login.</summary>
