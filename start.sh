@@ -31,10 +31,12 @@ for project in src/PasswordstateMobile.vbproj stubs/SqlServer/SqlServer.vbproj s
     dotnet build "$project" -nologo -v q > "$RUN/build.log" 2>&1 || { cat "$RUN/build.log"; exit 1; }
 done
 
-# the stand-ins' TLS certificate (nginx on 8443); cert-sync replaces Mono's store, so it gets the system roots too
+# the stand-ins' TLS certificate (nginx on 8443). Mono's store is rebuilt from the system roots and this certificate
+# alone: a stand-in certificate of an earlier checkout, with the same subject, would be taken as the issuer instead.
 [ -f "$RUN/certs/standin.crt" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=127.0.0.1 \
     -addext subjectAltName=IP:127.0.0.1 -keyout "$RUN/certs/standin.key" -out "$RUN/certs/standin.crt" 2>/dev/null
 cat /etc/ssl/certs/ca-certificates.crt "$RUN/certs/standin.crt" > "$RUN/certs/mono-trust.crt"
+rm -rf /usr/share/.mono/certs/Trust
 cert-sync --quiet "$RUN/certs/mono-trust.crt"
 
 new_db=0; [ -f "$RUN/vault.db" ] || new_db=1
