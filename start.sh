@@ -36,7 +36,7 @@ done
 [ -f "$RUN/certs/standin.crt" ] || openssl req -x509 -newkey rsa:2048 -nodes -days 365 -subj /CN=127.0.0.1 \
     -addext subjectAltName=IP:127.0.0.1 -keyout "$RUN/certs/standin.key" -out "$RUN/certs/standin.crt" 2>/dev/null
 cat /etc/ssl/certs/ca-certificates.crt "$RUN/certs/standin.crt" > "$RUN/certs/mono-trust.crt"
-rm -rf /usr/share/.mono/certs/Trust
+rm -rf /usr/share/.mono/certs/Trust /usr/share/.mono/new-certs/Trust
 cert-sync --quiet "$RUN/certs/mono-trust.crt"
 
 new_db=0; [ -f "$RUN/vault.db" ] || new_db=1

@@ -9,6 +9,7 @@ Public Class AuthAnvilTests
     Private Const Url = "https://127.0.0.1:8443/authanvil/TokenValidator.asmx"
 
     Public Sub New()
+        Db.ResetSettings()
         Db.Setting("MobileAuthenticationOption", 3)
         Db.Setting("AuthAnvilURL", Url)
         Db.Setting("AuthAnvilTokenType", 1)

@@ -8,6 +8,7 @@ Public Class DuoTests
     Private Const Incorrect = "Incorrect Login Details. Please try again."
 
     Public Sub New()
+        Db.ResetSettings()
         Db.Setting("MobileAuthenticationOption", 5)
         Db.Setting("DuoIntegrationKey", Secrets.Encrypt("DISTANDIN00000000001"))
         Db.Setting("DuoSecretKey", Secrets.Encrypt("khMhqUSORKx6TCsJOgFReRKcdRr23j9DNJ2fo6po"))
