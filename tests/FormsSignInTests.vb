@@ -60,6 +60,9 @@ Public Class FormsSignInTests
     Public Sub TwoStepActiveDirectoryThenMobilePin()
         Dim client = Start(10, False)
         Db.AddUser("ACME\evans", pin:="8642")
+        ' The PIN step looks a DOMAIN\user up once for each domain, so one must be recorded.
+        Db.Exec("DELETE FROM ADDomains")
+        Db.Exec("INSERT INTO ADDomains (ADDomainNetBIOS, DefaultDomain) VALUES ('ACME', 1)")
         Assert.Contains("/Account/LoginADPost", client.Get("/Account/Login"))
         Assert.Equal("Incorrect Login Details. Please try again.", client.PostJson("/Account/LoginADPost", "UserID", "ACME\evans", "Password", "wrong")("Message"))
         Assert.True(client.PostJson("/Account/LoginADPost", "UserID", "ACME\evans", "Password", "Directory-Pass5")("Success"))
