@@ -25,6 +25,12 @@ Partial Public Class AccountController
             Return Json(json2)
         End If
 
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            jsonResult.Success = False
+            jsonResult.Message = "Brute Force Lockout."
+            Return Json(jsonResult)
+        End If
+
         Dim strSQL As String = ""
         Dim ipAddress As String = ""
         Dim UserAuthed As Boolean = False
@@ -102,6 +108,7 @@ Partial Public Class AccountController
                             Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
 
                             jsonResult.Message = "Incorrect Login Details. Please try again."
+                            Session("LoginFailureCount") += 1
                             Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                         End If
                     End While
@@ -174,6 +181,7 @@ Partial Public Class AccountController
                                         Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
 
                                         jsonResult.Message = "Incorrect Login Details. Please try again."
+                                        Session("LoginFailureCount") += 1
                                         Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                                     End If
                                 End If
@@ -182,6 +190,7 @@ Partial Public Class AccountController
 
                         dataReader2.Dispose()
                     End Using
+                End While
 
                     ' The following logic ensures that if the user account is recorded in the DB, but the user doesn't enter the correct Domain information, we wll assume they haven't specified the correct AD Domain to match the record in the DB.
                     If UserAuthed = False Then
@@ -193,13 +202,12 @@ Partial Public Class AccountController
                         jsonResult.Message = "Incorrect Login Details. Please try again."
                         Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                     End If
-                End While
 
                 dataReader.Dispose()
             End Using
         End If
 
-        If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
             jsonResult.Success = False
             jsonResult.Message = "Brute Force Lockout."
 
@@ -322,6 +330,7 @@ Partial Public Class AccountController
                                     Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Password entered was incorrect.", 0, 0, 1)
 
                                     jsonResult.Message = "Incorrect Login Details. Please try again."
+                                    Session("LoginFailureCount") += 1
                                     jsonResult.Success = False
                                     Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                                 Else
@@ -404,6 +413,7 @@ Partial Public Class AccountController
                                                 Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). The Password entered was incorrect.", 0, 0, 1)
 
                                                 jsonResult.Message = "Incorrect Login Details. Please try again."
+                                                Session("LoginFailureCount") += 1
                                                 jsonResult.Success = False
                                                 Common.SendFailedLoginAttemptAlert(LoginUserID, "Mobile Client")
                                             Else
@@ -423,6 +433,7 @@ Partial Public Class AccountController
 
                             dataReader2.Dispose()
                         End Using
+                    End While
 
                         ' The following logic ensures that if the user account is recorded in the DB, but the user doesn't enter the correct Domain information, we wll assume they haven't specified the correct AD Domain to match the record in the DB.
                         If UserAuthed = False Then
@@ -434,14 +445,13 @@ Partial Public Class AccountController
                             jsonResult.Message = "Incorrect Login Details. Please try again."
                             Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                         End If
-                    End While
 
                     dataReader.Dispose()
                 End Using
             End If
         End If
 
-        If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
             jsonResult.Success = False
             jsonResult.Message = "Brute Force Lockout."
 
@@ -467,6 +477,12 @@ Partial Public Class AccountController
             json2.ReturnFlag = ""
 
             Return Json(json2)
+        End If
+
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            jsonResult.Success = False
+            jsonResult.Message = "Brute Force Lockout."
+            Return Json(jsonResult)
         End If
 
         Dim strSQL As String = ""
@@ -552,6 +568,7 @@ Partial Public Class AccountController
                             Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
 
                             jsonResult.Message = "Incorrect Login Details. Please try again."
+                            Session("LoginFailureCount") += 1
                             Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                         End If
                     End While
@@ -569,7 +586,7 @@ Partial Public Class AccountController
             End Using
         End If
 
-        If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
             jsonResult.Success = False
             jsonResult.Message = "Brute Force Lockout."
 

@@ -85,7 +85,7 @@ Partial Public Class AccountController
                     jsonResp.Success = False
                     Session("LoginFailureCount") += 1
 
-                    SendFailedLoginAttemptAlert(UserID, "Mobile Client")
+                    SendFailedLoginAttemptAlert(OriginalUserID, "Mobile Client")
 
                 End If
             End If
@@ -634,14 +634,14 @@ Partial Public Class AccountController
 
                     If UserIDFound = False Then
 
-                        Session("UserID") = TestUserID
+                        Session("UserID") = UserID
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
 
                         jsonResp.Success = False
-                        AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
                         jsonResp.Message = "Incorrect Login Details. Please try again."
-                        SendFailedLoginAttemptAlert(TestUserID, "Mobile Client")
+                        SendFailedLoginAttemptAlert(UserID, "Mobile Client")
 
                     End If
 
@@ -674,6 +674,7 @@ Partial Public Class AccountController
         TemporaryPinCode = RandomPassword.Generate(True, False, SystemSettings.TempPinCodeLength, SystemSettings.TempPinCodeLength, False, False, True, False, False, False, "", False, "", 0, 0, "P", "D")
 
         Session("TemporaryPinCode") = TemporaryPinCode
+        Session("TemporaryPinCodeUserID") = Session("UserID")
 
         Dim MailClient = New SmtpClient()
 
@@ -730,6 +731,8 @@ Partial Public Class AccountController
         MailMsg.[To].Add(New MailAddress(TempPinCodeEmailAddress))
         MailMsg.Body = Body
         MailClient.Send(MailMsg)
+        MailMsg.Dispose()
+        MailClient.Dispose()
 
     End Sub
 

@@ -27,6 +27,12 @@ Partial Public Class AccountController
             Return Json(jsonErrResponse)
         End If
 
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            jsonResponse.Success = False
+            jsonResponse.Message = "Brute Force Lockout."
+            Return Json(jsonResponse)
+        End If
+
         Dim IPAddress As String = ""
 
         If UserID = "" Then
@@ -58,8 +64,8 @@ Partial Public Class AccountController
         Else
             IPAddress = Common.GetIPAddress()
 
-            If Session("TemporaryPinCode").ToString() = PinNumber Then
-                FormsAuthentication.SetAuthCookie(UserID, False)
+            If Session("TemporaryPinCode") = PinNumber And Session("TemporaryPinCodeUserID") = Session("UserID") Then
+                FormsAuthentication.SetAuthCookie(Session("UserID"), False)
 
                 Session("TemporaryPinCode") = String.Empty
 
@@ -72,11 +78,12 @@ Partial Public Class AccountController
                 Common.AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" + UserID + "' from the IP Address '" + IPAddress + "'. The Pin Number entered was incorrect.", 0, 0, 1)
                 jsonResponse.Message = "Incorrect Login Details. Please try again."
                 jsonResponse.Success = False
+                Session("LoginFailureCount") += 1
 
                 Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
             End If
 
-            If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+            If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
                 jsonResponse.Success = False
                 jsonResponse.Message = "Brute Force Lockout."
 
@@ -105,6 +112,12 @@ Partial Public Class AccountController
             jsonErrResponse.Message = "Maintenance Mode Enabled"
             jsonErrResponse.ReturnFlag = ""
             Return Json(jsonErrResponse)
+        End If
+
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            jsonResponse.Success = False
+            jsonResponse.Message = "Brute Force Lockout."
+            Return Json(jsonResponse)
         End If
 
         Dim sql As String = ""
@@ -199,6 +212,7 @@ Partial Public Class AccountController
                             Else
                                 Common.AddAuditing("Login Attempt Failed", "Failed 'AuthAnvil' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. The AuthAnvil Username or Passcode entered was incorrect.", 0, 0, 1)
                                 jsonResponse.Message = "Incorrect Login Details. Please try again."
+                                Session("LoginFailureCount") += 1
 
                                 Common.SendFailedLoginAttemptAlert(Session("UserID"), "Mobile Client")
                             End If
@@ -247,6 +261,12 @@ Partial Public Class AccountController
             jsonErrResponse.Message = "Maintenance Mode Enabled"
             jsonErrResponse.ReturnFlag = ""
             Return Json(jsonErrResponse)
+        End If
+
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            jsonResponse.Success = False
+            jsonResponse.Message = "Brute Force Lockout."
+            Return Json(jsonResponse)
         End If
 
         Dim sql As String = ""
@@ -328,10 +348,7 @@ Partial Public Class AccountController
                             Dim result As Integer = cryptoAPI.Authenticate(Username, String.Empty, String.Empty, Passcode, m_challenge, m_state)
 
                             Select Case result
-                                Case 2
-                                Case 7
-                                Case 8
-                                Case 0
+                                Case 0, 2, 7, 8
                                     m_state = String.Empty
                                     m_challenge = String.Empty
 
@@ -340,6 +357,7 @@ Partial Public Class AccountController
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
                                     jsonResponse.Message = "Incorrect Login Details. Please try again."
+                                    Session("LoginFailureCount") += 1
                                 Case 1
                                     m_state = String.Empty
                                     m_challenge = String.Empty

@@ -30,11 +30,11 @@ Public Partial Class AccountController
             Dim MobileDBVersion As String = SystemSettings.MobileBuildNo
             Dim MobileAppVersion As String = SystemSettings.MobileAppBuildNo
 
-            If MobileDBVersion > MobileAppVersion Then
+            If Val(MobileDBVersion) > Val(MobileAppVersion) Then
 
                 Return View("UpgradeRequired")
 
-            ElseIf MobileDBVersion < MobileAppVersion Then
+            ElseIf Val(MobileDBVersion) < Val(MobileAppVersion) Then
 
                 Return View("UpgradeRequired2")
 

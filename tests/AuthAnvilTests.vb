@@ -64,4 +64,10 @@ Public Class AuthAnvilTests
         Assert.Equal(302, site.StatusCode)
     End Sub
 
+    <Fact>
+    Public Sub WrongPasscodesLockOut()
+        Db.Setting("MobileBrutForceAttempts", 2)
+        SiteClient.Opened().AssertWrongAnswersLockOut("LoginAuthAnvil", "Username", "aa.user", "Passcode", Token())
+    End Sub
+
 End Class

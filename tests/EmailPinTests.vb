@@ -61,4 +61,23 @@ Public Class EmailPinTests
         Assert.Equal("Incorrect Login Details. Please try again.", client.PostJson("/Account/Login", "UserID", "mailuser", "PinNumber", "9")("Message"))
     End Sub
 
+    <Fact>
+    Public Sub APinSignsInOnlyTheUserItWasSentTo()
+        Dim client = Start()
+        client.PostJson("/Account/InitiateEmailPinCode", "UserID", "mailuser")
+        Dim pin = Regex.Match(Mail.WaitFor("mailuser@example.test"), "Pin Code - (\d+)").Groups(1).Value
+        client.PostJson("/Account/InitiateEmailPinCode", "UserID", "noaddress")
+        Assert.False(client.PostJson("/Account/LoginTempPinCode", "UserID", "noaddress", "PinNumber", pin)("Success"))
+    End Sub
+
+    <Fact>
+    Public Sub WrongPinsLockOut()
+        Dim client = Start()
+        Db.Setting("MobileBrutForceAttempts", 2)
+        client.Get("/Account/Login")
+        client.PostJson("/Account/InitiateEmailPinCode", "UserID", "mailuser")
+        Dim pin = Regex.Match(Mail.WaitFor("mailuser@example.test"), "Pin Code - (\d+)").Groups(1).Value
+        client.AssertWrongAnswersLockOut("LoginTempPinCode", "UserID", "mailuser", "PinNumber", pin)
+    End Sub
+
 End Class

@@ -83,4 +83,10 @@ Public Class SafeNetTests
         Assert.Equal("SafeNet Server appears to be Unavailable.", SignInWithServersDown({"ServiceURL", "ServiceURL2"}, "sn.adams", "400003")("Message"))
     End Sub
 
+    <Fact>
+    Public Sub WrongPasscodesLockOut()
+        Db.Setting("MobileBrutForceAttempts", 2)
+        SiteClient.Opened().AssertWrongAnswersLockOut("LoginSafeNet", "Username", "sn.adams", "Passcode", "400004")
+    End Sub
+
 End Class

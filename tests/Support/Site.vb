@@ -43,6 +43,16 @@ Public Class SiteClient
         Return New JavaScriptSerializer().Deserialize(Of ArrayList)(text)
     End Function
 
+    ''' <summary>With MobileBrutForceAttempts at 2: two wrong answers to the sign-in action lock this session out,
+    ''' and the right answer is then refused too, signing nobody in.</summary>
+    Public Sub AssertWrongAnswersLockOut(ByVal action As String, ByVal userField As String, ByVal user As String, ByVal secretField As String, ByVal right As String)
+        PostJson("/Account/" & action, userField, user, secretField, "wrong1")
+        Assert.Equal("Brute Force Lockout.", PostJson("/Account/" & action, userField, user, secretField, "wrong2")("Message"))
+        Assert.Equal("Brute Force Lockout.", PostJson("/Account/" & action, userField, user, secretField, right)("Message"))
+        [Get]("/Home/Index")
+        Assert.Equal(302, StatusCode)
+    End Sub
+
     Private Function Send(ByVal path As String, ByVal body As String) As String
         Dim request = DirectCast(WebRequest.Create(BaseUrl & path), HttpWebRequest)
         request.CookieContainer = Cookies
