@@ -32,6 +32,12 @@ Partial Public Class AccountController
             Return Json(maintenanceModeResponse)
         End If
 
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            Response.Success = False
+            Response.Message = "Brute Force Lockout."
+            Return Json(Response)
+        End If
+
         If Username = "" Then
             Session("LoginFailureCount") += 1
             Response.Success = False
@@ -97,11 +103,10 @@ Partial Public Class AccountController
                     ' Set up the ServicePointManager to support the appropriate TLS versions.
                     ServicePointManager.SecurityProtocol = SecurityProtocolType.Tls12
 
-                    ' Tell CLR not to validation certificate
+                    ' Tell CLR not to validate this request's certificate
                     ' In case you have self hosted CRSF service, the certification is invalid. So we always return true 
-                    ServicePointManager.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(Function() True)
-
                     Dim objRequest As HttpWebRequest = DirectCast(WebRequest.Create(SystemSettings.SiteURL.TrimEnd("/") + "/api/authenticate/SecurID"), HttpWebRequest)
+                    objRequest.ServerCertificateValidationCallback = New System.Net.Security.RemoteCertificateValidationCallback(Function() True)
                     objRequest.ContentType = "text/json"
                     objRequest.Method = "POST"
 
@@ -209,7 +214,7 @@ Partial Public Class AccountController
             objDataReader2.Dispose()
         End Using
 
-        If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
             Response.Success = False
             Response.Message = "Brute Force Lockout."
             Return Json(Response)

@@ -39,6 +39,14 @@ Partial Public Class AccountController
             Return Json(jsonResponse2)
         End If
 
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            jsonResponse.Success = False
+            jsonResponse.Message = "Brute Force Lockout."
+            Return Json(jsonResponse)
+        End If
+
+        Session("txid") = ""
+
         Dim sSQL As String = ""
         Dim sDuoIntegrationKey As String = ""
         Dim sDuoSecretKey As String = ""
@@ -87,10 +95,9 @@ Partial Public Class AccountController
             jsonResponse.Success = False
             jsonResponse.Message = "Username cannot be blank."
 
-            ' The check uses equality, so it fires only on the request where the count reaches
-            ' MobileBrutForceAttempts exactly. With a limit of 5, the 5th blank post returns
-            ' "Brute Force Lockout." and the 6th returns "Username cannot be blank." again.
-            If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+            ' Once the count reaches MobileBrutForceAttempts, every blank post returns
+            ' "Brute Force Lockout.".
+            If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
                 jsonResponse.Success = False
                 jsonResponse.Message = "Brute Force Lockout."
                 Return Json(jsonResponse)
@@ -357,6 +364,12 @@ Partial Public Class AccountController
             .Message = "Dou Authentication Failed.",
             .ReturnFlag = ""
         }
+
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            jsonResponse.Success = False
+            jsonResponse.Message = "Brute Force Lockout."
+            Return Json(jsonResponse)
+        End If
 
 
         Dim sSQL As String = ""

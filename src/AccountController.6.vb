@@ -34,6 +34,8 @@ Partial Public Class AccountController
             Return Json(jsonResponseMaintenanceMode)
         End If
 
+        Session.Item("txid") = ""
+
         Dim sql As String = ""
         Dim IPAddress As String = ""
         Dim ikey As String = ""
@@ -241,7 +243,7 @@ Partial Public Class AccountController
 
         End Using
 
-        If Session.Item("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+        If Session.Item("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
             jsonResponse.Success = False
             jsonResponse.Message = "Brute Force Lockout."
             Return Json(jsonResponse)
@@ -267,6 +269,8 @@ Partial Public Class AccountController
 
             Return Json(jsonResponseMaintenanceMode)
         End If
+
+        Session.Item("txid") = ""
 
         Dim sql As String = ""
         Dim IPAddress As String = ""
@@ -476,7 +480,7 @@ Partial Public Class AccountController
 
         End Using
 
-        If Session.Item("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+        If Session.Item("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
             jsonResponse.Success = False
             jsonResponse.Message = "Brute Force Lockout."
             Return Json(jsonResponse)

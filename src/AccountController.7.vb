@@ -42,6 +42,8 @@ Partial Public Class AccountController
             Return Json(JsonData)
         End If
 
+        Session("txid") = ""
+
         Dim IPAddress As String = ""
         Dim SQLQuery As String = ""
         Dim DuoIntegrationKey As String = ""
@@ -157,10 +159,10 @@ Partial Public Class AccountController
 
                         If duo_result2.ContainsKey("txid") Then
                             Dim duo_params2 As New Dictionary(Of String, String)()
-                            duo_params("txid") = duo_result2("txid").ToString()
-                            duo_params("ipaddr") = DuoIPAddress
+                            duo_params2("txid") = duo_result2("txid").ToString()
+                            duo_params2("ipaddr") = DuoIPAddress
 
-                            Dim duo_result3 = duoClient.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", duo_params)
+                            Dim duo_result3 = duoClient.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", duo_params2)
                             If duo_result3.ContainsKey("result") Then
                                 If duo_result3("result").ToString.ToLower = "allow" Then
                                     Session("txid") = duo_result2("txid").ToString

@@ -48,6 +48,8 @@ Partial Public Class AccountController
             Return Json(Response)
         End If
 
+        Session("txid") = ""
+
         Dim SQLString As String = ""
         Dim IPAddress As String = ""
         Dim UserID As String = ""
@@ -148,10 +150,10 @@ Partial Public Class AccountController
 
                             ' now setting to call the status function, to verify you have approved the login request
                             Dim statusData = New Dictionary(Of String, String)
-                            preauthData("txid") = authResponse("txid").ToString()
-                            preauthData("ipaddr") = responseIPAddress
+                            statusData("txid") = authResponse("txid").ToString()
+                            statusData("ipaddr") = responseIPAddress
 
-                            Dim statusResponse As Object = ApiCall.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", preauthData)
+                            Dim statusResponse As Object = ApiCall.JSONApiCall(Of Dictionary(Of String, Object))("GET", "/auth/v2/auth_status", statusData)
                             If statusResponse.ContainsKey("result") Then
 
                                 If statusResponse("result").ToString().ToLower() = "allow" Then

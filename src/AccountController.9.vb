@@ -98,7 +98,7 @@ Partial Public Class AccountController
                 If Pin1 = generatedPIN Then
                     PasswordAccepted = True
                     match = True
-                    UpdateUsersHOTPCounter(Session("UserID"), HOTPClockDrift.ToString)
+                    UpdateUsersHOTPCounter(Session("UserID"), (HOTPClockDrift + 1).ToString)
                     Exit For
                 End If
             End If
@@ -158,6 +158,11 @@ Partial Public Class AccountController
             myJsonMaintenanceResponse.Success = False : myJsonMaintenanceResponse.Message = "Maintenance Mode Enabled" : myJsonMaintenanceResponse.ReturnFlag = ""
             Return Json(myJsonMaintenanceResponse)
 
+        End If
+
+        If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
+            myJsonResponse.Success = False : myJsonResponse.Message = "Brute Force Lockout."
+            Return Json(myJsonResponse)
         End If
 
         Dim SQL As String = ""
@@ -237,6 +242,7 @@ Partial Public Class AccountController
                                 Common.AddAuditing("Login Attempt Failed", "Failed 'RADIUS Authenticator' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The RADIUS password was incorrect.", 0, 0, 1)
 
                                 myJsonResponse.Message = "Incorrect Login Details. Please try again."
+                                Session("LoginFailureCount") += 1
                                 Common.SendFailedLoginAttemptAlert(UserName, "Mobile Client")
 
                             End If
@@ -251,7 +257,7 @@ Partial Public Class AccountController
 
             End If
 
-            If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+            If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
                 myJsonResponse.Success = False : myJsonResponse.Message = "Brute Force Lockout."
                 Return Json(myJsonResponse)
 
@@ -563,6 +569,7 @@ Partial Public Class AccountController
                             Else
                                 Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The Password entered was incorrect.", 0, 0, 1)
                                 myJsonResponse.Message = "Incorrect Login Details. Please try again."
+                                Session("LoginFailureCount") += 1
                                 Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
 
                             End If
@@ -585,7 +592,7 @@ Partial Public Class AccountController
 
             End If
 
-            If Session("LoginFailureCount") = SystemSettings.MobileBrutForceAttempts Then
+            If Session("LoginFailureCount") >= SystemSettings.MobileBrutForceAttempts Then
                 myJsonResponse.Success = False : myJsonResponse.Message = "Brute Force Lockout."
                 Return Json(myJsonResponse)
 

@@ -131,4 +131,29 @@ Public Class DuoTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub AnApprovedTransactionSignsInNoOtherName()
+        Dim site = NewSite()
+        Send(site, "SendDuoPush", "duo.one")
+        PhoneAnswers("duo.one", "allow")
+        Assert.True(site.PostJson("/Account/LoginDuoPush")("Success"))
+        Send(site, "SendDuoPush", "duo.nobody")
+        Assert.False(site.PostJson("/Account/LoginDuoPush")("Success"))
+        Send(site, "SendDuoPush", "duo.one")
+        PhoneAnswers("duo.one", "allow")
+        Assert.True(site.PostJson("/Account/LoginDuoPush")("Success"))
+        site.PostJson("/Account/LoginDuoSMS", "Username", "duo.two", "Passcode", "000000")
+        Assert.False(site.PostJson("/Account/LoginDuoCall")("Success"))
+    End Sub
+
+    <Fact>
+    Public Sub PushesStopAtTheLockout()
+        Db.Setting("MobileBrutForceAttempts", 2)
+        Dim site = NewSite()
+        Send(site, "SendDuoPush", "")
+        For Each userName In {"", "", "duo.one"}
+            Assert.Equal("Brute Force Lockout.", Send(site, "SendDuoPush", userName)("Message"))
+        Next
+    End Sub
+
 End Class

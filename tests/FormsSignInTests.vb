@@ -81,4 +81,15 @@ Public Class FormsSignInTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub WrongPasswordsAndPinsLockOut()
+        Start(10, True)
+        Db.Setting("MobileBrutForceAttempts", 2)
+        Db.AddUser("ACME\evans")
+        SiteClient.Opened().AssertWrongAnswersLockOut("FormLogin", "UserID", "formuser", "Password", "S3cret!")
+        SiteClient.Opened().AssertWrongAnswersLockOut("FormLoginOnly", "UserID", "formuser", "Password", "S3cret!")
+        SiteClient.Opened().AssertWrongAnswersLockOut("LoginMobilePost", "UserID", "formuser", "PinNumber", "2468")
+        SiteClient.Opened().AssertWrongAnswersLockOut("LoginADPost", "UserID", "ACME\evans", "Password", "Directory-Pass5")
+    End Sub
+
 End Class

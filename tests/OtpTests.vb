@@ -43,7 +43,8 @@ Public Class OtpTests
         AddOtpUser("H4\hotp", 1)
         Dim answer = SignIn(New SiteClient(), "H4\hotp", GoogleTests.Code(8))
         Assert.Equal("Login Successful", answer("Message"))
-        Assert.Equal("8", Column("HOTPUserCounter", "H4\hotp"))
+        Assert.Equal("9", Column("HOTPUserCounter", "H4\hotp"))
+        Assert.Equal("Incorrect Login Details. Please try again.", SignIn(New SiteClient(), "H4\hotp", GoogleTests.Code(8))("Message"))
     End Sub
 
     <Fact>

@@ -39,4 +39,10 @@ Public Class RadiusTests
         Assert.Contains("No answer from the RADIUS server", site.Post("/Account/LoginRADIUS", "UserName", "radiususer", "Password", "radpass"))
         Assert.Equal(500, site.StatusCode)
     End Sub
+
+    <Fact>
+    Public Sub WrongPasswordsLockOut()
+        Db.Setting("MobileBrutForceAttempts", 2)
+        SiteClient.Opened().AssertWrongAnswersLockOut("LoginRADIUS", "UserName", "radiususer", "Password", "radpass")
+    End Sub
 End Class

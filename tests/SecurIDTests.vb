@@ -74,4 +74,10 @@ Public Class SecurIDTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub WrongPasscodesLockOut()
+        Db.Setting("MobileBrutForceAttempts", 2)
+        SiteClient.Opened().AssertWrongAnswersLockOut("LoginSecurID", "Username", "sid.adams", "Passcode", "1234100004")
+    End Sub
+
 End Class
