@@ -38,8 +38,8 @@ Public Class HomeController
             cmd = New SqlCommand(SQL, sqlConnection1)
 
             ' A root TreePath of one character "\" becomes "\" plus the list name, so "\" with
-            ' "Servers" sorts as "\Servers". Deeper paths are used as they are.
-            SQL += "SELECT TOP (@MaxRecords) PasswordLists.PasswordListID, PasswordLists.PasswordList, CAST(CASE WHEN LEN(TreePath) = 1 THEN '\' + PasswordList ELSE TreePath  END AS VARCHAR(MAX)) as CombinedTreePath, PasswordLists.TreePath, PasswordLists.Description, PasswordLists.ImageFileName "
+            ' "Servers" sorts as "\Servers". A deeper path gets "\" and the list name too.
+            SQL += "SELECT TOP (@MaxRecords) PasswordLists.PasswordListID, PasswordLists.PasswordList, CAST(CASE WHEN LEN(TreePath) = 1 THEN '\' + PasswordList ELSE TreePath + '\' + PasswordList END AS VARCHAR(MAX)) as CombinedTreePath, PasswordLists.TreePath, PasswordLists.Description, PasswordLists.ImageFileName "
             SQL += "FROM [PasswordListsACL] "
             SQL += "INNER JOIN PasswordLists ON PasswordListsACL.PasswordListID = PasswordLists.PasswordListID "
             ' This is a LEFT join so that ACL rows granted straight to a user, with no security

@@ -742,7 +742,7 @@ Public Class PasswordsController
                          sSQL += "AND ((Passwords.Title = @SearchValue) OR (Passwords.UserName = @SearchValue) OR (Passwords.Description = @SearchValue) OR (Passwords.GenericField1 = @SearchValue) "
                          sSQL += "OR (Passwords.GenericField2 = @SearchValue) OR (Passwords.GenericField3 = @SearchValue) OR (Passwords.GenericField4 = @SearchValue) OR (Passwords.GenericField5 = @SearchValue) "
                          sSQL += "OR (Passwords.GenericField6 = @SearchValue) OR (Passwords.GenericField7 = @SearchValue) OR (Passwords.GenericField8 = @SearchValue) OR (Passwords.GenericField9 = @SearchValue) "
-                         sSQL += "OR (Passwords.GenericField10 = @SearchValue) OR (Passwords.Notes = @SearchValue) OR (Passwords.URL = @SearchValue)) "
+                         sSQL += "OR (Passwords.GenericField10 = @SearchValue) OR (Passwords.Notes = @SearchValue) OR (Passwords.URL = @SearchValue) OR (PasswordLists.TreePath = @SearchValue) OR (ADDomains.ADDomainNetBIOS = @SearchValue) OR (Hosts.HostName = @SearchValue)) "
                     Else
                          sSQL += "AND (" & BuildSearchPhrase(SearchValue) & ") "
                     End If
@@ -1416,6 +1416,9 @@ Public Class PasswordsController
                ' records.
                If i < SearchArray.Length - 1 Then SearchPhrase += " AND "
           Next
+
+          ' With no words (a search of spaces only) every record matches.
+          If SearchPhrase = "" Then SearchPhrase = "1 = 1"
 
           Return SearchPhrase
      End Function

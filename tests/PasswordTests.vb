@@ -51,13 +51,13 @@ Public Class PasswordTests
     Public Sub HomeShowsTheUsersMobileListsWithAFilter()
         Dim client = SignIn()
         Assert.Contains("Password lists", client.Get("/Home/Index"))
-        Assert.Equal("\Guests,\Infra,\Servers", Titles(client.PostList("/Home/PasswordLists"), "CombinedTreePath"))
-        Assert.Equal("\Infra", Titles(client.PostList("/Home/PasswordLists", "infra"), "CombinedTreePath"))
+        Assert.Equal("\Guests,\Infra\Network,\Servers", Titles(client.PostList("/Home/PasswordLists"), "CombinedTreePath"))
+        Assert.Equal("\Infra\Network", Titles(client.PostList("/Home/PasswordLists", "infra"), "CombinedTreePath"))
         ' The user's MobileMaxRecords caps the lists, in tree path order.
         Db.Exec("UPDATE UserAccounts SET MobileMaxRecords = 2 WHERE UserID = 'listuser'")
         Dim capped As New SiteClient()
         capped.PostJson("/Account/Login", "UserID", "listuser", "PinNumber", "1357")
-        Assert.Equal("\Guests,\Infra", Titles(capped.PostList("/Home/PasswordLists"), "CombinedTreePath"))
+        Assert.Equal("\Guests,\Infra\Network", Titles(capped.PostList("/Home/PasswordLists"), "CombinedTreePath"))
     End Sub
 
     <Fact>
