@@ -45,9 +45,9 @@ Partial Public Class AccountController
         Dim pin As String = OneTimePassword
         Dim match As Boolean = False
 
-        Dim k = New OathNet.Key(SecretKEY)
+        Dim k = New OATH.Net.Key(SecretKEY)
         Dim digits As Integer = 6 ' Change to fit your need (6 to 10)
-        Dim totp = New OathNet.TimeBasedOtpGenerator(k, digits) ' Generator
+        Dim totp = New OATH.Net.TimeBasedOtpGenerator(k, digits) ' Generator
 
         '2nd generated pin would be match if you took it 20 seconds after the 1st was generated.
         '60 seconds = -1 minute, and +1 minute. 
@@ -83,7 +83,7 @@ Partial Public Class AccountController
         Dim match As Boolean = False
         Dim generatedPIN As String = ""
 
-        Dim k = New OathNet.Key(SecretKEY)
+        Dim k = New OATH.Net.Key(SecretKEY)
         Dim HOTPDigits As Integer = Session("HOTPOTPDigits")
 
         Dim HOTPLookAheadWindowSize As Integer = SystemSettings.HOTPLookAheadWindowSize
@@ -94,7 +94,7 @@ Partial Public Class AccountController
         For HOTPClockDrift = 0 + HOTPUserCounter To HOTPLookAheadWindowSize + HOTPUserCounter
 
             If Not match Then
-                generatedPIN = New OathNet.CounterBasedOtpGenerator(k, HOTPDigits).GenerateOtp(HOTPClockDrift)
+                generatedPIN = New OATH.Net.CounterBasedOtpGenerator(k, HOTPDigits).GenerateOtp(HOTPClockDrift)
                 If Pin1 = generatedPIN Then
                     PasswordAccepted = True
                     match = True

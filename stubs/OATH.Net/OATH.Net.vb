@@ -2,7 +2,7 @@
 ' and time based (TOTP, RFC 6238), from a key given as the base32 text an authenticator app is given.
 Imports System.Security.Cryptography
 
-Namespace Global.OathNet
+Namespace Global.OATH.Net
 
     Public Class Key
         Friend ReadOnly Bytes As Byte()
