@@ -80,7 +80,7 @@ Partial Public Class AccountController
                     Session("UserID") = OriginalUserID
                     Session("FirstName") = "Unknown"
                     Session("Surname") = "Unknown"
-                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & OriginalUserID & "' from the IP Address '" & IPAddress & "'. Error = " & UserID, 0, 0, 1)
+                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & OriginalUserID & "' from the IP Address '" & IPAddress & "'. Error = " & UserID, 0, 0, ENM_AUDITPRIORITY.NORMAL)
                     jsonResp.Message = UserID
                     jsonResp.Success = False
                     Session("LoginFailureCount") += 1
@@ -135,7 +135,7 @@ Partial Public Class AccountController
                                     If ValidateADAccountViaAPI(UserID, Password).ToString.ToLower = "false" Then
 
 
-                                        AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The Password entered was incorrect.", 0, 0, 1)
+                                        AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The Password entered was incorrect.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                         Session("LoginFailureCount") += 1
 
                                         jsonResp.Message = "Incorrect Login Details. Please try again."
@@ -151,13 +151,13 @@ Partial Public Class AccountController
                                         jsonResp.Message = "Login Successful"
                                         jsonResp.ReturnFlag = Session("MobileHomePage")
 
-                                        AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                        AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                                     End If
 
                                 Catch ex As Exception
 
-                                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, 1)
+                                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                     jsonResp.Message = "An Error has occurred."
 
                                     SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -170,7 +170,7 @@ Partial Public Class AccountController
                             Session("UserID") = UserID
                             Session("FirstName") = "Unknown"
                             Session("Surname") = "Unknown"
-                            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                             Session("LoginFailureCount") += 1
                             jsonResp.Message = "Incorrect Login Details. Please try again."
 
@@ -248,7 +248,7 @@ Partial Public Class AccountController
                                             Try
                                                 If ValidateADAccountViaAPI(TestUserID, Password).ToString.ToLower = "false" Then
 
-                                                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). The Password entered was incorrect.", 0, 0, 1)
+                                                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). The Password entered was incorrect.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                                     Session("LoginFailureCount") += 1
 
                                                     jsonResp.Message = "Incorrect Login Details. Please try again."
@@ -264,13 +264,13 @@ Partial Public Class AccountController
                                                     jsonResp.Message = "Login Successful"
                                                     jsonResp.ReturnFlag = Session("MobileHomePage")
 
-                                                    AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                                    AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                                                 End If
 
                                             Catch ex As Exception
 
-                                                AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, 1)
+                                                AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                                 jsonResp.Message = "An Error has occurred."
 
                                                 SendFailedLoginAttemptAlert(TestUserID, "Mobile Client")
@@ -294,7 +294,7 @@ Partial Public Class AccountController
                             Session("FirstName") = "Unknown"
                             Session("Surname") = "Unknown"
 
-                            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). This UserID is not currently recorded in the database.", 0, 0, 1)
+                            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). This UserID is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                             Session("LoginFailureCount") += 1
                             jsonResp.Message = "Incorrect Login Details. Please try again."
 
@@ -440,7 +440,7 @@ Partial Public Class AccountController
 
         Catch ex As Exception
 
-            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt as an exception has occurred. Error = " & ex.Message.ToString(), 0, 0, 1)
+            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt as an exception has occurred. Error = " & ex.Message.ToString(), 0, 0, ENM_AUDITPRIORITY.NORMAL)
             returnResult = "False"
 
         End Try
@@ -541,7 +541,7 @@ Partial Public Class AccountController
                         Session("UserID") = UserID
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
-                        AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                         SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                         jsonResp.Success = False
                         jsonResp.Message = "Incorrect Login Details. Please try again."
@@ -639,7 +639,7 @@ Partial Public Class AccountController
                         Session("Surname") = "Unknown"
 
                         jsonResp.Success = False
-                        AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                         jsonResp.Message = "Incorrect Login Details. Please try again."
                         SendFailedLoginAttemptAlert(UserID, "Mobile Client")
 

@@ -169,7 +169,7 @@ Partial Public Class AccountController
                                     Session("UserID") = Username
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
-                                    AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                    AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                                     SendFailedLoginAttemptAlert(Username, "Mobile Client")
 
@@ -180,7 +180,7 @@ Partial Public Class AccountController
                                 Session("UserID") = Username
                                 Session("FirstName") = "Unknown"
                                 Session("Surname") = "Unknown"
-                                AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                                 SendFailedLoginAttemptAlert(Username, "Mobile Client")
 
@@ -194,7 +194,7 @@ Partial Public Class AccountController
                         Session("UserID") = Username
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
-                        AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                         SendFailedLoginAttemptAlert(Username, "Mobile Client")
 
@@ -206,7 +206,7 @@ Partial Public Class AccountController
                 Session("FirstName") = "Unknown"
                 Session("Surname") = "Unknown"
                 Session("LoginFailureCount") += 1
-                AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for Username '" + Username + "' from the IP Address '" + IPAddress + "'. This Duo Username is not currently recorded in the database.", 0, 0, 1)
+                AddAuditing("Login Attempt Failed", "Failed 'Duo Passcode Authentication' login attempt for Username '" + Username + "' from the IP Address '" + IPAddress + "'. This Duo Username is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                 Response.Message = "Incorrect Login Details. Please try again."
 
@@ -284,7 +284,7 @@ Partial Public Class AccountController
             Session("FirstName") = "Unknown"
             Session("Surname") = "Unknown"
             Session("LoginFailureCount") += 1
-            AddAuditing("Login Attempt Failed", "Failed 'Google Authenticator' login attempt for UserID '" + UserID + "' from the IP Address '" + IPAddress + "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+            AddAuditing("Login Attempt Failed", "Failed 'Google Authenticator' login attempt for UserID '" + UserID + "' from the IP Address '" + IPAddress + "'. This UserID is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
             Response.Message = "Incorrect Login Details. Please try again."
 
             SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -328,7 +328,7 @@ Partial Public Class AccountController
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
                         Session("LoginFailureCount") += 1
-                        AddAuditing("Login Attempt Failed", "Failed 'Google Authenticator' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The User does not have a Google Secret Key associated with their account.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'Google Authenticator' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The User does not have a Google Secret Key associated with their account.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                         Response.Message = "No Secret Key"
 
                         SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -339,7 +339,7 @@ Partial Public Class AccountController
                             Response.Message = "Login Successful"
                             Response.ReturnFlag = Session("MobileHomePage")
 
-                            AddAuditing("Login Attempt Succeeded", "Successful 'Google Authenticator' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                            AddAuditing("Login Attempt Succeeded", "Successful 'Google Authenticator' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                             Session("GoogleTFSecretKey") = Nothing
                         Else
@@ -347,7 +347,7 @@ Partial Public Class AccountController
                             Session("FirstName") = "Unknown"
                             Session("Surname") = "Unknown"
                             Session("LoginFailureCount") += 1
-                            AddAuditing("Login Attempt Failed", "Failed 'Google Authenticator' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The Google Verification Code was incorrect.", 0, 0, 1)
+                            AddAuditing("Login Attempt Failed", "Failed 'Google Authenticator' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The Google Verification Code was incorrect.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                             Response.Message = "User or Password incorrect"
 
                             SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -454,7 +454,7 @@ Partial Public Class AccountController
             Session("FirstName") = "Unknown"
             Session("Surname") = "Unknown"
             Session("LoginFailureCount") += 1
-            AddAuditing("Login Attempt Failed", "Failed 'One-Time Password' login attempt for UserID '" + UserID + "' from the IP Address '" + IPAddress + "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+            AddAuditing("Login Attempt Failed", "Failed 'One-Time Password' login attempt for UserID '" + UserID + "' from the IP Address '" + IPAddress + "'. This UserID is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
             Response.Message = "Incorrect Login Details. Please try again."
 
             SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -504,7 +504,7 @@ Partial Public Class AccountController
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
                         Session("LoginFailureCount") += 1
-                        AddAuditing("Login Attempt Failed", "Failed 'One-Time Password' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The User does not have a Secret Key associated with their account.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'One-Time Password' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The User does not have a Secret Key associated with their account.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                         Response.Message = "No Secret Key"
                         SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                     Else
@@ -520,14 +520,14 @@ Partial Public Class AccountController
                             Response.Success = True
                             Response.Message = "Login Successful"
                             Response.ReturnFlag = Session("MobileHomePage")
-                            AddAuditing("Login Attempt Succeeded", "Successful 'One-Time Password' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                            AddAuditing("Login Attempt Succeeded", "Successful 'One-Time Password' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                             Session("GoogleTFSecretKey") = Nothing
                         Else
                             Session("UserID") = UserID
                             Session("FirstName") = "Unknown"
                             Session("Surname") = "Unknown"
                             Session("LoginFailureCount") += 1
-                            AddAuditing("Login Attempt Failed", "Failed 'One-Time Password' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The One-Time Password was incorrect.", 0, 0, 1)
+                            AddAuditing("Login Attempt Failed", "Failed 'One-Time Password' login attempt for UserID '" + CorrectedUserID + "' from the IP Address '" + IPAddress + "'. The One-Time Password was incorrect.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                             Response.Message = "Incorrect Login Details. Please try again."
 
                             SendFailedLoginAttemptAlert(UserID, "Mobile Client")

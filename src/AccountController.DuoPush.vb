@@ -264,7 +264,7 @@ Partial Public Class AccountController
                                 Session("UserID") = Username
                                 Session("FirstName") = "Unknown"
                                 Session("Surname") = "Unknown"
-                                AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for Username '" + Username + "' from the IP Address '" + sIPAddress + "'. The Device '" + SelectedDeviceId + " could not be found for their account.", 0, 0, 1)
+                                AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for Username '" + Username + "' from the IP Address '" + sIPAddress + "'. The Device '" + SelectedDeviceId + " could not be found for their account.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                 jsonResponse.Message = "Device not found."
                                 SendFailedLoginAttemptAlert(Username, "Mobile Client")
                             End If
@@ -278,7 +278,7 @@ Partial Public Class AccountController
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
 
-                        AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & sIPAddress & "'.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & sIPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                         SendFailedLoginAttemptAlert(Username, "Mobile Client")
                         jsonResponse.Message = "Incorrect Login Details. Please try again."
                     End If
@@ -293,7 +293,7 @@ Partial Public Class AccountController
                 Session("FirstName") = "Unknown"
                 Session("Surname") = "Unknown"
 
-                AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for Username '" + Username + "' from the IP Address '" + sIPAddress + "'. This Duo Username is not currently recorded in the database.", 0, 0, 1)
+                AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for Username '" + Username + "' from the IP Address '" + sIPAddress + "'. This Duo Username is not currently recorded in the database.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                 jsonResponse.Message = "Incorrect Login Details. Please try again."
 
                 SendFailedLoginAttemptAlert(Username, "Mobile Client")
@@ -429,7 +429,7 @@ Partial Public Class AccountController
                         Session("Surname") = "Unknown"
 
                         jsonResponse.Message = "Dou Authentication Failed"
-                        AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & sIPAddress & "'.", 0, 0, 1)
+                        AddAuditing("Login Attempt Failed", "Failed 'Duo Push Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & sIPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                         SendFailedLoginAttemptAlert(Session("UserID"), "Duo Push Authentication")
                     Case "allow"
                         ' False makes the cookie non-persistent, so it lasts only for the browser
@@ -442,7 +442,7 @@ Partial Public Class AccountController
                         ' SendDuoPush.
                         jsonResponse.ReturnFlag = Session("MobileHomePage")
 
-                        AddAuditing("Login Attempt Succeeded", "Successful 'Duo Push Authentication' login for UserID '" & Session("UserID") & "' from the IP Address '" & sIPAddress & "'.", 0, 0, 1)
+                        AddAuditing("Login Attempt Succeeded", "Successful 'Duo Push Authentication' login for UserID '" & Session("UserID") & "' from the IP Address '" & sIPAddress & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
 
                 End Select
 

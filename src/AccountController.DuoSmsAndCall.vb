@@ -208,7 +208,7 @@ Partial Public Class AccountController
                                 Session.Item("FirstName") = "Unknown"
                                 Session.Item("Surname") = "Unknown"
 
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. The Device '" & SelectedDeviceId & " could not be found for their account.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. The Device '" & SelectedDeviceId & " could not be found for their account.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                 jsonResponse.Message = "Device not found."
 
@@ -220,7 +220,7 @@ Partial Public Class AccountController
                         Session.Item("FirstName") = "Unknown"
                         Session.Item("Surname") = "Unknown"
 
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session.Item("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session.Item("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                         Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
 
@@ -232,7 +232,7 @@ Partial Public Class AccountController
                 Session.Item("FirstName") = "Unknown"
                 Session.Item("Surname") = "Unknown"
 
-                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This Duo Username is not currently recorded in the database.", 0, 0, 1)
+                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This Duo Username is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                 jsonResponse.Message = "Incorrect Login Details. Please try again."
                 Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
@@ -445,7 +445,7 @@ Partial Public Class AccountController
                                 Session.Item("FirstName") = "Unknown"
                                 Session.Item("Surname") = "Unknown"
 
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo Phone Call' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. The Device '" & SelectedDeviceId & " could not be found for their account.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo Phone Call' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. The Device '" & SelectedDeviceId & " could not be found for their account.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                 jsonResponse.Message = "Device not found."
 
@@ -457,7 +457,7 @@ Partial Public Class AccountController
                         Session.Item("FirstName") = "Unknown"
                         Session.Item("Surname") = "Unknown"
 
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'Duo Phone Call' login attempt for UserID '" & Session.Item("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'Duo Phone Call' login attempt for UserID '" & Session.Item("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                         Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
 
@@ -469,7 +469,7 @@ Partial Public Class AccountController
                 Session.Item("FirstName") = "Unknown"
                 Session.Item("Surname") = "Unknown"
 
-                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo Phone Call' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This Duo Username is not currently recorded in the database.", 0, 0, 1)
+                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo Phone Call' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This Duo Username is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                 jsonResponse.Message = "Incorrect Login Details. Please try again."
                 Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")

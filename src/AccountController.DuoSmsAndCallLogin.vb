@@ -178,7 +178,7 @@ Partial Public Class AccountController
                                     Session("UserID") = Username
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
                                     JsonData.Message = "Incorrect Login Details. Please try again."
                                 End If
@@ -187,7 +187,7 @@ Partial Public Class AccountController
                                 Session("UserID") = Username
                                 Session("FirstName") = "Unknown"
                                 Session("Surname") = "Unknown"
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
                                 JsonData.Message = "Incorrect Login Details. Please try again."
                             End If
@@ -197,7 +197,7 @@ Partial Public Class AccountController
                         Session("UserID") = Username
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                         Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
                         JsonData.Message = "Incorrect Login Details. Please try again."
                     End If
@@ -208,7 +208,7 @@ Partial Public Class AccountController
                 Session("UserID") = Username
                 Session("FirstName") = "Unknown"
                 Session("Surname") = "Unknown"
-                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This Duo Username is not currently recorded in the database.", 0, 0, 1)
+                Common.AddAuditing("Login Attempt Failed", "Failed 'Duo SMS Authentication' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This Duo Username is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                 JsonData.Message = "Incorrect Login Details. Please try again."
                 Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
             End If
@@ -291,7 +291,7 @@ Partial Public Class AccountController
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
                         JsonData.Message = "Connecting user's phone failed"
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'Connecting user's phone' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'Connecting user's phone' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                         Common.SendFailedLoginAttemptAlert(Session("UserID"), "Duo Phone Call Authentication")
                     Case Is = "allow"
                         ' Set the Authentication Cookie and redirect
@@ -300,7 +300,7 @@ Partial Public Class AccountController
                         JsonData.Success = True
                         JsonData.Message = "Login Successful"
                         JsonData.ReturnFlag = Session("MobileHomePage")
-                        Common.AddAuditing("Login Attempt Succeeded", "Successful 'Duo Phone Call' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Succeeded", "Successful 'Duo Phone Call' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                 End Select
             End If
 

@@ -73,9 +73,9 @@ Partial Public Class AccountController
                 jsonResponse.Message = "Login Successful"
                 jsonResponse.ReturnFlag = Session("MobileHomePage")
 
-                Common.AddAuditing("Login Attempt Succeeded", "Successful 'Email Temporary Pin' login for UserID '\" + UserID + "' from the IP Address '" + IPAddress + "'.", 0, 0, 1)
+                Common.AddAuditing("Login Attempt Succeeded", "Successful 'Email Temporary Pin' login for UserID '\" + UserID + "' from the IP Address '" + IPAddress + "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
             Else
-                Common.AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" + UserID + "' from the IP Address '" + IPAddress + "'. The Pin Number entered was incorrect.", 0, 0, 1)
+                Common.AddAuditing("Login Attempt Failed", "Failed 'Email Temporary Pin' login attempt for UserID '" + UserID + "' from the IP Address '" + IPAddress + "'. The Pin Number entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                 jsonResponse.Message = "Incorrect Login Details. Please try again."
                 jsonResponse.Success = False
                 Session("LoginFailureCount") += 1
@@ -208,9 +208,9 @@ Partial Public Class AccountController
                                 jsonResponse.Message = "Login Successful"
                                 jsonResponse.ReturnFlag = Session("MobileHomePage")
 
-                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'AuthAnvil' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'AuthAnvil' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                             Else
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'AuthAnvil' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. The AuthAnvil Username or Passcode entered was incorrect.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'AuthAnvil' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. The AuthAnvil Username or Passcode entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 jsonResponse.Message = "Incorrect Login Details. Please try again."
                                 Session("LoginFailureCount") += 1
 
@@ -228,7 +228,7 @@ Partial Public Class AccountController
                     Session("FirstName") = "Unknown"
                     Session("Surname") = "Unknown"
 
-                    Common.AddAuditing("Login Attempt Failed", "Failed 'AuthAnvil' login attempt for Username '" + Username + "' from the IP Address '" + IPAddress + "'. This Username is not currently recorded in the database.", 0, 0, 1)
+                    Common.AddAuditing("Login Attempt Failed", "Failed 'AuthAnvil' login attempt for Username '" + Username + "' from the IP Address '" + IPAddress + "'. This Username is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                     jsonResponse.Message = "Incorrect Login Details. Please try again."
 
                     Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
@@ -332,7 +332,7 @@ Partial Public Class AccountController
 
                         If PrimaryAuthServerAlive() = False Then
                             If FailOverAuthServerAlive() = False Then
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'SafeNet Server appears to be Unavailable'.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'SafeNet Server appears to be Unavailable'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 jsonResponse.Message = "SafeNet Server appears to be Unavailable."
 
                                 Common.SendFailedLoginAttemptAlert(Session("UserID"), "Mobile Client")
@@ -352,7 +352,7 @@ Partial Public Class AccountController
                                     m_state = String.Empty
                                     m_challenge = String.Empty
 
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'Check UserName and Passcode'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'Check UserName and Passcode'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     Session("UserID") = Username
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
@@ -368,15 +368,15 @@ Partial Public Class AccountController
                                     jsonResponse.Message = "Login Successful"
                                     jsonResponse.ReturnFlag = Session("MobileHomePage")
 
-                                    Common.AddAuditing("Login Attempt Succeeded", "Successful 'SafeNet' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Succeeded", "Successful 'SafeNet' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 Case 3
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'A new PIN needs to be allocated'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'A new PIN needs to be allocated'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     Session("UserID") = Username
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
                                     jsonResponse.Message = "Failure - A new PIN needs to be allocated."
                                 Case 4
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'A new PIN needs to be allocated'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'A new PIN needs to be allocated'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     Session("UserID") = Username
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
@@ -384,7 +384,7 @@ Partial Public Class AccountController
                                 Case 5
                                     jsonResponse.Message = "Please re-authenticate using your next passcode."
                                 Case 6
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'A new static password is required'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'A new static password is required'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     Session("UserID") = Username
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
@@ -394,7 +394,7 @@ Partial Public Class AccountController
                                     Session("FirstName") = "Unknown"
                                     Session("Surname") = "Unknown"
 
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'Unknown return code'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = 'Unknown return code'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     jsonResponse.Message = "Failure - Unknown return code."
                             End Select
                         End If
@@ -404,7 +404,7 @@ Partial Public Class AccountController
                     Session("FirstName") = "Unknown"
                     Session("Surname") = "Unknown"
 
-                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for Username '" + Username + "' from the IP Address '" + IPAddress + "'. This Username is not currently recorded in the database.", 0, 0, 1)
+                    Common.AddAuditing("Login Attempt Failed", "Failed 'SafeNet' login attempt for Username '" + Username + "' from the IP Address '" + IPAddress + "'. This Username is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                     jsonResponse.Message = "Incorrect Login Details. Please try again."
 
                     Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")

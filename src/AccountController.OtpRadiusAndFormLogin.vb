@@ -200,7 +200,7 @@ Partial Public Class AccountController
 
             If UserID = "" Then
                 Session("UserID") = UserName : Session("FirstName") = "Unknown" : Session("Surname") = "Unknown"
-                Common.AddAuditing("Login Attempt Failed", "Failed 'RADIUS Authenticator' login attempt for RADIUS Username '" & UserName & "' from the IP Address '" & IPAddress & "'. The RADIUS Username is not currently recorded in the database.", 0, 0, 1)
+                Common.AddAuditing("Login Attempt Failed", "Failed 'RADIUS Authenticator' login attempt for RADIUS Username '" & UserName & "' from the IP Address '" & IPAddress & "'. The RADIUS Username is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                 myJsonResponse.Message = "Incorrect Login Details. Please try again."
                 Common.SendFailedLoginAttemptAlert(UserName, "Mobile Client")
@@ -235,11 +235,11 @@ Partial Public Class AccountController
 
                                 FormsAuthentication.SetAuthCookie(Session("UserID"), False)
                                 myJsonResponse.Success = True : myJsonResponse.Message = "Login Successful" : myJsonResponse.ReturnFlag = Session("MobileHomePage")
-                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'RADIUS Authenticator' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'RADIUS Authenticator' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                             Else
                                 Session("UserID") = UserName : Session("FirstName") = "Unknown" : Session("Surname") = "Unknown"
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'RADIUS Authenticator' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The RADIUS password was incorrect.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'RADIUS Authenticator' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The RADIUS password was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                 myJsonResponse.Message = "Incorrect Login Details. Please try again."
                                 Session("LoginFailureCount") += 1
@@ -564,10 +564,10 @@ Partial Public Class AccountController
 
                             If Session("Password") = Password Then
                                 myJsonResponse.Success = True : myJsonResponse.Message = "Login Successful"
-                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'Forms' login for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'Forms' login for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                             Else
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The Password entered was incorrect.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The Password entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 myJsonResponse.Message = "Incorrect Login Details. Please try again."
                                 Session("LoginFailureCount") += 1
                                 Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -579,7 +579,7 @@ Partial Public Class AccountController
                     Else
 
                         Session("UserID") = UserID : Session("FirstName") = "Unknown" : Session("Surname") = "Unknown"
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                         myJsonResponse.Message = "Incorrect Login Details. Please try again."
                         Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")

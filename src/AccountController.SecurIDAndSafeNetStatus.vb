@@ -125,7 +125,7 @@ Partial Public Class AccountController
                     returnValue = returnValue.Replace("""", "") ' Remove the quotes from the API response
 
                     If returnValue.ToString() = "-1" Or returnValue.ToString() = "101" Then
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = Cannot communicate with Authentication Manager Server. Please contact your Security Administrator to investigate.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = Cannot communicate with Authentication Manager Server. Please contact your Security Administrator to investigate.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                         Session("UserID") = Username
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
@@ -141,10 +141,10 @@ Partial Public Class AccountController
                                 Response.Success = True
                                 Response.Message = "Login Successful"
                                 Response.ReturnFlag = Session("MobileHomePage")
-                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'SecurID' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'SecurID' login for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                             Case "1" ' ACM_ACCESS_DENIED
                                 Response.Success = False
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = please check your Username, pin or passcode are correct, that you haven't reused a passcode in the past minute, or possibly your SecurID account may be locked.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = please check your Username, pin or passcode are correct, that you haven't reused a passcode in the past minute, or possibly your SecurID account may be locked.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 Response.Message = "Incorrect Login Details. Please try again."
                                 Session("LoginFailureCount") += 1
                                 Response.Success = False
@@ -156,7 +156,7 @@ Partial Public Class AccountController
                                 Response.Success = False
                                 Common.SendFailedLoginAttemptAlert(Session("UserID"), "Mobile Client")
                             Case "5" ' ACM_NEW_PIN_REQUIRED
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = A new PIN is required for the user's Token.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = A new PIN is required for the user's Token.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 Session("UserID") = Username
                                 Session("FirstName") = "Unknown"
                                 Session("Surname") = "Unknown"
@@ -185,10 +185,10 @@ Partial Public Class AccountController
                                     strError.Add("")
                                     strError.Add("ACM_LOG_ACK")
 
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = Access denied - Please ask your Security Administrator to investigate reason of '" & strError(CInt(returnValue)) & "'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = Access denied - Please ask your Security Administrator to investigate reason of '" & strError(CInt(returnValue)) & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                 Else
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = Access denied - Please ask your Security Administrator to investigate. SecurID Error code = " & returnValue & ".", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = Access denied - Please ask your Security Administrator to investigate. SecurID Error code = " & returnValue & ".", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 End If
 
                                 Session("UserID") = Username
@@ -206,7 +206,7 @@ Partial Public Class AccountController
                 Session("UserID") = Username
                 Session("FirstName") = "Unknown"
                 Session("Surname") = "Unknown"
-                Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This SecurID Username is not currently recorded in the database.", 0, 0, 1)
+                Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for Username '" & Username & "' from the IP Address '" & IPAddress & "'. This SecurID Username is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                 Response.Message = "Incorrect Login Details. Please try again."
                 Common.SendFailedLoginAttemptAlert(Username, "Mobile Client")
             End If

@@ -103,9 +103,9 @@ Partial Public Class AccountController
                             jsonResult.Message = "Login Successful"
                             jsonResult.ReturnFlag = Session("MobileHomePage")
 
-                            Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, 1)
+                            Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                         Else
-                            Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
+                            Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                             jsonResult.Message = "Incorrect Login Details. Please try again."
                             Session("LoginFailureCount") += 1
@@ -116,7 +116,7 @@ Partial Public Class AccountController
                     Session("UserID") = UserID
                     Session("FirstName") = "Unknown"
                     Session("Surname") = "Unknown"
-                    Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                    Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                     jsonResult.Message = "Incorrect Login Details. Please try again."
                     Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -176,9 +176,9 @@ Partial Public Class AccountController
                                         jsonResult.Message = "Login Successful"
                                         jsonResult.ReturnFlag = Session("MobileHomePage")
 
-                                        Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, 1)
+                                        Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     Else
-                                        Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
+                                        Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                         jsonResult.Message = "Incorrect Login Details. Please try again."
                                         Session("LoginFailureCount") += 1
@@ -197,7 +197,7 @@ Partial Public Class AccountController
                         Session("UserID") = UserID
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                         jsonResult.Message = "Incorrect Login Details. Please try again."
                         Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -282,7 +282,7 @@ Partial Public Class AccountController
                 Session("UserID") = OrginalUserID
                 Session("FirstName") = "Unknown"
                 Session("Surname") = "Unknown"
-                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & OrginalUserID & "' from the IP Address '" & ipAddress & "'. Error = " & UserID, 0, 0, 1)
+                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & OrginalUserID & "' from the IP Address '" & ipAddress & "'. Error = " & UserID, 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                 jsonResult.Message = UserID
                 jsonResult.Success = False
@@ -327,7 +327,7 @@ Partial Public Class AccountController
 
                             Try
                                 If ValidateADAccountViaAPI(UserID, Password).ToString().ToLower() = "false" Then
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Password entered was incorrect.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Password entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                     jsonResult.Message = "Incorrect Login Details. Please try again."
                                     Session("LoginFailureCount") += 1
@@ -336,10 +336,10 @@ Partial Public Class AccountController
                                 Else
                                     jsonResult.Success = True
                                     jsonResult.Message = "Login Successful"
-                                    Common.AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 End If
                             Catch ex As Exception
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, 1)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                 jsonResult.Message = "An Error has occurred."
                                 Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -349,7 +349,7 @@ Partial Public Class AccountController
                         Session("UserID") = UserID
                         Session("FirstName") = "Unknown"
                         Session("Surname") = "Unknown"
-                        Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                        Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                         jsonResult.Message = "Incorrect Login Details. Please try again."
                         Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -410,7 +410,7 @@ Partial Public Class AccountController
 
                                         Try
                                             If ValidateADAccountViaAPI(LoginUserID, Password).ToString().ToLower() = "false" Then
-                                                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). The Password entered was incorrect.", 0, 0, 1)
+                                                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). The Password entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                                 jsonResult.Message = "Incorrect Login Details. Please try again."
                                                 Session("LoginFailureCount") += 1
@@ -419,10 +419,10 @@ Partial Public Class AccountController
                                             Else
                                                 jsonResult.Success = True
                                                 jsonResult.Message = "Login Successful"
-                                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, 1)
+                                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                             End If
                                         Catch ex As Exception
-                                            Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, 1)
+                                            Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                             jsonResult.Message = "An Error has occurred."
                                             Common.SendFailedLoginAttemptAlert(LoginUserID, "Mobile Client")
@@ -440,7 +440,7 @@ Partial Public Class AccountController
                             Session("UserID") = UserID
                             Session("FirstName") = "Unknown"
                             Session("Surname") = "Unknown"
-                            Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). This UserID is not currently recorded in the database.", 0, 0, 1)
+                            Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                             jsonResult.Message = "Incorrect Login Details. Please try again."
                             Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -563,9 +563,9 @@ Partial Public Class AccountController
                             jsonResult.Message = "Login Successful"
                             jsonResult.ReturnFlag = Session("MobileHomePage")
 
-                            Common.AddAuditing("Login Attempt Succeeded", "Successful 'Forms' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, 1)
+                            Common.AddAuditing("Login Attempt Succeeded", "Successful 'Forms' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                         Else
-                            Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
+                            Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Pin Number entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                             jsonResult.Message = "Incorrect Login Details. Please try again."
                             Session("LoginFailureCount") += 1
@@ -576,7 +576,7 @@ Partial Public Class AccountController
                     Session("UserID") = UserID
                     Session("FirstName") = "Unknown"
                     Session("Surname") = "Unknown"
-                    Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                    Common.AddAuditing("Login Attempt Failed", "Failed 'Forms' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                     jsonResult.Message = "Incorrect Login Details. Please try again."
                     Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")

@@ -485,11 +485,11 @@ Public Partial Class AccountController
                                     jr.ReturnFlag = CStr(Session("MobileHomePage"))
 
                                     'Log event in Audit log
-                                    Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                 Else
 
-                                    Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile' login attempt for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
+                                    Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile' login attempt for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'. The Pin Number entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                     Session("LoginFailureCount") += 1
                                     jr.Message = "Incorrect Login Details. Please try again."
                                     Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -504,7 +504,7 @@ Public Partial Class AccountController
                             Session("FirstName") = "Unknown"
                             Session("Surname") = "Unknown"
 
-                            Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                            Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                             jr.Message = "Incorrect Login Details. Please try again."
                             Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                             Session("LoginFailureCount") += 1
@@ -573,11 +573,11 @@ Public Partial Class AccountController
                                                 jr.ReturnFlag = CStr(Session("MobileHomePage"))
 
                                                 'Log event in Audit log
-                                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & SQLReader2("ADDomainNetBIOS").ToString & "\" & UserID & "' from the IP Address '" & ClientIPAddress & "'.", 0, 0, 1)
+                                                Common.AddAuditing("Login Attempt Succeeded", "Successful 'Mobile Pin' login for UserID '" & SQLReader2("ADDomainNetBIOS").ToString & "\" & UserID & "' from the IP Address '" & ClientIPAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                             Else
 
-                                                Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & SQLReader2("ADDomainNetBIOS").ToString & "\" & UserID & "' from the IP Address '" & ClientIPAddress & "'. The Pin Number entered was incorrect.", 0, 0, 1)
+                                                Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & SQLReader2("ADDomainNetBIOS").ToString & "\" & UserID & "' from the IP Address '" & ClientIPAddress & "'. The Pin Number entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                                 Session("LoginFailureCount") += 1
                                                 jr.Message = "Incorrect Login Details. Please try again."
                                                 Common.SendFailedLoginAttemptAlert(SQLReader2("ADDomainNetBIOS").ToString & "\" & UserID, "Mobile Client")
@@ -603,7 +603,7 @@ Public Partial Class AccountController
                             Session("FirstName") = "Unknown"
                             Session("Surname") = "Unknown"
 
-                            Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, 1)
+                            Common.AddAuditing("Login Attempt Failed", "Failed 'Mobile Pin' login attempt for UserID '" & UserID & "' from the IP Address '" & ClientIPAddress & "'. This UserID is not currently recorded in the database.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                             jr.Message = "Incorrect Login Details. Please try again."
                             Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
                             Session("LoginFailureCount") += 1
