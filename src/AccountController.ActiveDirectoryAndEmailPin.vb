@@ -132,7 +132,7 @@ Partial Public Class AccountController
 
                                 Try
 
-                                    If ValidateADAccountViaAPI(UserID, Password).ToString.ToLower = "false" Then
+                                    If ValidateADAccountViaAPI(UserID, Password).ToLower = "false" Then
 
 
                                         AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. The Password entered was incorrect.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
@@ -157,7 +157,7 @@ Partial Public Class AccountController
 
                                 Catch ex As Exception
 
-                                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
+                                    AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & IPAddress & "'. An exception has occurred with error '" & ex.Message & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                     jsonResp.Message = "An Error has occurred."
 
                                     SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -246,7 +246,7 @@ Partial Public Class AccountController
 
 
                                             Try
-                                                If ValidateADAccountViaAPI(TestUserID, Password).ToString.ToLower = "false" Then
+                                                If ValidateADAccountViaAPI(TestUserID, Password).ToLower = "false" Then
 
                                                     AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). The Password entered was incorrect.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                                     Session("LoginFailureCount") += 1
@@ -270,7 +270,7 @@ Partial Public Class AccountController
 
                                             Catch ex As Exception
 
-                                                AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
+                                                AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & TestUserID & "' from the IP Address '" & IPAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message & "'.", 0, 0, ENM_AUDITPRIORITY.NORMAL)
                                                 jsonResp.Message = "An Error has occurred."
 
                                                 SendFailedLoginAttemptAlert(TestUserID, "Mobile Client")
@@ -430,7 +430,7 @@ Partial Public Class AccountController
 
             Using Reader = New StreamReader(webresponse.GetResponseStream)
 
-                returnResult = Reader.ReadToEnd().ToString()
+                returnResult = Reader.ReadToEnd()
 
             End Using
 
@@ -440,7 +440,7 @@ Partial Public Class AccountController
 
         Catch ex As Exception
 
-            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt as an exception has occurred. Error = " & ex.Message.ToString(), 0, 0, ENM_AUDITPRIORITY.NORMAL)
+            AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt as an exception has occurred. Error = " & ex.Message, 0, 0, ENM_AUDITPRIORITY.NORMAL)
             returnResult = "False"
 
         End Try
@@ -681,9 +681,9 @@ Partial Public Class AccountController
         MailClient.Timeout = 300000
 
         MailClient.Host = SystemSettings.MailServer
-        MailClient.Port = CInt(SystemSettings.MailServerPort)
+        MailClient.Port = SystemSettings.MailServerPort
 
-        If SystemSettings.MailTLS.ToString() = "True" Then
+        If SystemSettings.MailTLS = True Then
             MailClient.EnableSsl = True
         End If
 
@@ -715,7 +715,7 @@ Partial Public Class AccountController
 
         Body += "Temporary Pin Code: <strong>" & Session("TemporaryPinCode") & "</strong><br>"
 
-        If SystemSettings.TempPinCodeExpires.ToString() = "1" Then
+        If SystemSettings.TempPinCodeExpires = 1 Then
             Body += "Pin Code Expires In: <strong>" & SystemSettings.TempPinCodeExpires.ToString & " minute</strong> (from the time this email was originally sent).<br><br>"
         Else
             Body += "Pin Code Expires In: <strong>" & SystemSettings.TempPinCodeExpires.ToString & " minutes</strong> (from the time this email was originally sent).<br><br>"

@@ -377,7 +377,7 @@ Partial Public Class AccountController
         Dim SaltValue As String = ""
 
         ' Get the salt value - not used for google Auth
-        If Len(PasswordFieldValue.ToString) = 0 Then
+        If Len(PasswordFieldValue) = 0 Then
             MyPassword = ""
         Else
             SplitValue = PasswordFieldValue.Split("¿"c)

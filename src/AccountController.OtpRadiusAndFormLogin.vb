@@ -231,7 +231,7 @@ Partial Public Class AccountController
 
                             QueryRADIUSSessionVariables()
 
-                            If CStr(AuthenticateRADIUS(UserName, Password)) = "True" Then
+                            If AuthenticateRADIUS(UserName, Password) = True Then
 
                                 FormsAuthentication.SetAuthCookie(Session("UserID"), False)
                                 myJsonResponse.Success = True : myJsonResponse.Message = "Login Successful" : myJsonResponse.ReturnFlag = Session("MobileHomePage")
@@ -286,7 +286,7 @@ Partial Public Class AccountController
         Dim RADIUSPassword As String = Password
 
         Dim client As New Ais.Net.Radius.Client(RADIUSServerIP, RADIUSServerPort, RADIUSSecret) With {.SendTimeout = RADIUSSendTimeout, .ReceiveTimeout = RADIUSReceiveTimeout, .Ttl = RADIUSTTL}
-        Dim request As New Ais.Net.Radius.AccessRequest(LocalIP, CType(2, Ais.Net.Radius.Attributes.ServiceType), RADIUSUserName, RADIUSPassword, client)
+        Dim request As New Ais.Net.Radius.AccessRequest(LocalIP, Ais.Net.Radius.Attributes.ServiceType.Framed, RADIUSUserName, RADIUSPassword, client)
 
         If client.Send(request, True, RADIUSRetries).Packet.PacketType = Ais.Net.Radius.PacketType.AccessAccept Then
             ' Access granted

@@ -119,12 +119,12 @@ Partial Public Class AccountController
 
                     Dim objResponse As HttpWebResponse = DirectCast(objRequest.GetResponse(), HttpWebResponse)
                     Using streamReader As StreamReader = New StreamReader(objResponse.GetResponseStream())
-                        returnValue = streamReader.ReadToEnd().ToString()
+                        returnValue = streamReader.ReadToEnd()
                     End Using
 
                     returnValue = returnValue.Replace("""", "") ' Remove the quotes from the API response
 
-                    If returnValue.ToString() = "-1" Or returnValue.ToString() = "101" Then
+                    If returnValue = "-1" Or returnValue = "101" Then
                         Common.AddAuditing("Login Attempt Failed", "Failed 'SecurID' login attempt for UserID '" & Session("UserID") & "' from the IP Address '" & IPAddress & "'. Error = Cannot communicate with Authentication Manager Server. Please contact your Security Administrator to investigate.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                         Session("UserID") = Username
                         Session("FirstName") = "Unknown"

@@ -326,7 +326,7 @@ Partial Public Class AccountController
                             Session("UserCultureInfo") = dataReader("CultureInfo").ToString()
 
                             Try
-                                If ValidateADAccountViaAPI(UserID, Password).ToString().ToLower() = "false" Then
+                                If ValidateADAccountViaAPI(UserID, Password).ToLower() = "false" Then
                                     Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. The Password entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                     jsonResult.Message = "Incorrect Login Details. Please try again."
@@ -339,7 +339,7 @@ Partial Public Class AccountController
                                     Common.AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                 End If
                             Catch ex As Exception
-                                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
+                                Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & UserID & "' from the IP Address '" & ipAddress & "'. An exception has occurred with error '" & ex.Message & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                 jsonResult.Message = "An Error has occurred."
                                 Common.SendFailedLoginAttemptAlert(UserID, "Mobile Client")
@@ -409,7 +409,7 @@ Partial Public Class AccountController
                                         Session("UserCultureInfo") = dataReader2("CultureInfo").ToString()
 
                                         Try
-                                            If ValidateADAccountViaAPI(LoginUserID, Password).ToString().ToLower() = "false" Then
+                                            If ValidateADAccountViaAPI(LoginUserID, Password).ToLower() = "false" Then
                                                 Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). The Password entered was incorrect.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                                 jsonResult.Message = "Incorrect Login Details. Please try again."
@@ -422,7 +422,7 @@ Partial Public Class AccountController
                                                 Common.AddAuditing("Login Attempt Succeeded", "Successful 'AD Authentication' login for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
                                             End If
                                         Catch ex As Exception
-                                            Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message.ToString() & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
+                                            Common.AddAuditing("Login Attempt Failed", "Failed 'AD Authentication' login attempt for UserID '" & LoginUserID & "' from the IP Address '" & ipAddress & "' (no domain prefix specified by user). An exception has occurred with error '" & ex.Message & "'.", 0, 0, Common.ENM_AUDITPRIORITY.NORMAL)
 
                                             jsonResult.Message = "An Error has occurred."
                                             Common.SendFailedLoginAttemptAlert(LoginUserID, "Mobile Client")
