@@ -98,8 +98,6 @@ Partial Public Class AccountController
 
                         con.Open()
 
-                        Dim cmd As New SqlCommand(sql, con)
-
                         sql += "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, CultureInfo, AuthAnvilUsername, DuoUserName, SafeNetUserName, SecurIDUserID, RADIUSUserName "
                         sql += "FROM [UserAccounts] "
                         sql += "WHERE (UserID = @UserID) "
@@ -191,8 +189,6 @@ Partial Public Class AccountController
 
                         con.Open()
 
-                        Dim cmd As New SqlCommand(sql, con)
-
                         sql += "SELECT * "
                         sql += "FROM [ADDomains] "
                         sql += "ORDER BY DefaultDomain DESC"
@@ -205,8 +201,6 @@ Partial Public Class AccountController
 
                             Using cn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                                 cn.Open()
-
-                                Dim cy As New SqlCommand(sql, cn)
 
                                 TestUserID = reader("ADDomainNetBIOS").ToString() & "\" & UserID
 
@@ -495,8 +489,6 @@ Partial Public Class AccountController
 
                     con.Open()
 
-                    Dim cmd As New SqlCommand(sql, con)
-
                     sql += "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, TempPinCodeEmailAddress, CultureInfo "
                     sql += "FROM [UserAccounts] "
                     sql += "WHERE UserID = @UserID "
@@ -560,8 +552,6 @@ Partial Public Class AccountController
 
                     con.Open()
 
-                    Dim cmd As New SqlCommand(sql, con)
-
                     sql += "SELECT * "
                     sql += "FROM [ADDomains] "
                     sql += "ORDER BY DefaultDomain DESC"
@@ -574,8 +564,6 @@ Partial Public Class AccountController
 
                         Using cn As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                             cn.Open()
-
-                            Dim cy As New SqlCommand(sql, cn)
 
                             TestUserID = reader("ADDomainNetBIOS").ToString() & "\" & UserID
 

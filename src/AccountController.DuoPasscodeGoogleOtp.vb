@@ -52,7 +52,6 @@ Partial Public Class AccountController
 
         Dim SQLString As String = ""
         Dim IPAddress As String = ""
-        Dim UserID As String = ""
         Dim DuoIntegrationKey As String = ""
         Dim DuoSecretKey As String = ""
         Dim DuoAPIHostName As String = ""

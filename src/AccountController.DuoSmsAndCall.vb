@@ -94,8 +94,6 @@ Partial Public Class AccountController
         Using sqlConnection1 As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             sqlConnection1.Open()
 
-            Dim cmd As SqlCommand = New SqlCommand(sql, sqlConnection1)
-
             sql = "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, DuoUserName, CultureInfo "
             sql += "FROM [UserAccounts] "
             sql += "WHERE (DuoUserName = @DuoUserName)"
@@ -329,8 +327,6 @@ Partial Public Class AccountController
         'Get Duo Username from the PasswordState database
         Using sqlConnection1 As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             sqlConnection1.Open()
-
-            Dim cmd As SqlCommand = New SqlCommand(sql, sqlConnection1)
 
             sql = "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, DuoUserName, CultureInfo "
             sql += "FROM [UserAccounts] "

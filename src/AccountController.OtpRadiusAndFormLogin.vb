@@ -53,7 +53,6 @@ Partial Public Class AccountController
         '60 seconds = -1 minute, and +1 minute. 
         '20 seconds = -20 secs, -40 secs, and +20 seconds
         Dim TimeStepInSeconds As Integer = 60
-        Dim MaxTimeTolerance As Long = TimeStep - TimeStepInSeconds - ClockDrift  'Make sure this is DIVISIBLE BY TimeStep AND TimeStepInSeconds
 
         Dim actualTime = Common.GetCurrentDateTime
         actualTime = actualTime.ToUniversalTime

@@ -71,8 +71,6 @@ Partial Public Class AccountController
         Using objConnection As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
             objConnection.Open()
 
-            Dim objCommand As New SqlCommand(strSQL, objConnection)
-
             strSQL &= "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, SecurIDUserID, CultureInfo "
             strSQL &= "FROM [UserAccounts] "
             strSQL &= "WHERE SecurIDUserID = @SecurIDUserID "

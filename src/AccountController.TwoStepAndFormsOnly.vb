@@ -71,8 +71,6 @@ Partial Public Class AccountController
             Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                 connection.Open()
 
-                Dim command As New SqlCommand(strSQL, connection)
-
                 strSQL += "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, MobileAccessPin, CultureInfo "
                 strSQL += "FROM [UserAccounts] "
                 strSQL += "WHERE (UserID = @UserID) "
@@ -128,8 +126,6 @@ Partial Public Class AccountController
             Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                 connection.Open()
 
-                Dim command As New SqlCommand(strSQL, connection)
-
                 strSQL += "SELECT * "
                 strSQL += "FROM [ADDomains] "
                 strSQL += "ORDER BY DefaultDomain DESC"
@@ -140,8 +136,6 @@ Partial Public Class AccountController
                 While (dataReader.Read())
                     Using connection2 As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                         connection2.Open()
-
-                        Dim command2 As New SqlCommand(strSQL, connection2)
 
                         strSQL = "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, MobileAccessPin, CultureInfo "
                         strSQL += "FROM [UserAccounts] "
@@ -295,8 +289,6 @@ Partial Public Class AccountController
                 Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                     connection.Open()
 
-                    Dim command As New SqlCommand(strSQL, connection)
-
                     strSQL += "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, CultureInfo, AuthAnvilUsername, DuoUserName, SafeNetUserName, SecurIDUserID, RADIUSUserName  "
                     strSQL += "FROM [UserAccounts] "
                     strSQL += "WHERE (UserID = @UserID) "
@@ -362,8 +354,6 @@ Partial Public Class AccountController
                 Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                     connection.Open()
 
-                    Dim command As New SqlCommand(strSQL, connection)
-
                     strSQL += "SELECT * "
                     strSQL += "FROM [ADDomains] "
                     strSQL += "ORDER BY DefaultDomain DESC"
@@ -374,8 +364,6 @@ Partial Public Class AccountController
                     While (dataReader.Read())
                         Using connection2 As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                             connection2.Open()
-
-                            Dim command2 As New SqlCommand(strSQL, connection2)
 
                             strSQL = "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, CultureInfo, AuthAnvilUsername, DuoUserName, SafeNetUserName, SecurIDUserID,RADIUSUserName  "
                             strSQL += "FROM [UserAccounts] "
@@ -523,8 +511,6 @@ Partial Public Class AccountController
         If UserID <> "" Then
             Using connection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
                 connection.Open()
-
-                Dim command As New SqlCommand(strSQL, connection)
 
                 strSQL += "SELECT UserID, Password, FirstName, Surname, MobileHomePage, MobileMaxRecords, MobileAccessPin, CultureInfo, AuthAnvilUsername, DuoUserName, SafeNetUserName, SecurIDUserID, RADIUSUserName "
                 strSQL += "FROM [UserAccounts] "

@@ -520,7 +520,6 @@ Public Partial Class AccountController
                     Using SQLConnection As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
                         SQLConnection.Open()
-                        Dim SQLCommand As New SqlCommand(strSQL, SQLConnection)
 
                         strSQL = strSQL & "SELECT * "
                         strSQL = strSQL & "FROM [ADDomains] "
@@ -535,7 +534,6 @@ Public Partial Class AccountController
                             Using SQLConnection1 As New SqlConnection(ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
 
                                 SQLConnection1.Open()
-                                Dim SQLCommand1 As New SqlCommand(strSQL, SQLConnection1)
                                 Dim SQLReader1 As SqlDataReader
 
                                 strSQL = "SELECT UserID, FirstName, Surname, MobileHomePage, MobileMaxRecords, MobileAccessPin, CultureInfo "

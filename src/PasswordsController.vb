@@ -529,8 +529,6 @@ Public Class PasswordsController
           Session("MobileTheme") = SystemSettings.MobileTheme
           GetSkin()
 
-          Dim PasswordListID As String = Session("PasswordListID") '  This must be a string
-
 
           Dim Response As JsonResponse = New JsonResponse
           Dim sSQL As String = ""
