@@ -23,9 +23,6 @@ Public Class HomeController
         GetSkin()
 
         Dim SQL As String = ""
-        Dim jsonResponse As New JsonResponse()
-
-        Dim counter As Integer = 1
         Dim passwordLists As New List(Of PasswordList)
 
         Using sqlConnection1 As New SqlConnection(System.Configuration.ConfigurationManager.ConnectionStrings("PasswordstateConnectionString").ConnectionString)
@@ -73,14 +70,6 @@ Public Class HomeController
 
                 While reader.Read()
 
-                    Dim treePath As String
-
-                    If reader("TreePath").ToString = "\" Then
-                        treePath = reader("TreePath").ToString() & reader("PasswordList").ToString()
-                    Else
-                        treePath = reader("TreePath").ToString() & "\" & reader("PasswordList").ToString()
-                    End If
-
                     Dim passwordListItem As New PasswordList()
                     passwordListItem.PasswordListID = CInt(reader("PasswordListID"))
                     passwordListItem.PasswordList = reader("PasswordList").ToString()
@@ -90,8 +79,6 @@ Public Class HomeController
 
                     passwordLists.Add(passwordListItem)
 
-                    counter += 1
-
                 End While 'While reader.Read()
 
             End If
@@ -99,9 +86,6 @@ Public Class HomeController
             reader.Dispose()
 
         End Using 'sqlConnection1
-
-        jsonResponse.Success = True
-        jsonResponse.Message = ""
 
         ' Without AllowGet, MVC refuses to return JSON to a GET request.
         Return Json(passwordLists, JsonRequestBehavior.AllowGet)

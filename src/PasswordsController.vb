@@ -89,7 +89,6 @@ Public Class PasswordsController
 
           Dim PasswordListID As String = Session("PasswordListID")
 
-          Dim Response As JsonResponse = New JsonResponse
           Dim Found As Boolean = False
 
           Dim sSQL As String = ""
@@ -510,9 +509,6 @@ Public Class PasswordsController
           Dim sortedList = PasswordSearchList.OrderBy(Function(s) s.Title)
           '--------------------------------------------------------------------------------
 
-          Response.Success = True
-          Response.Message = ""
-
           ' sortedList is a deferred LINQ query. It is enumerated when Json serialises it,
           ' after the cap has been applied.
           Return Json(sortedList, JsonRequestBehavior.AllowGet)
@@ -530,7 +526,6 @@ Public Class PasswordsController
           GetSkin()
 
 
-          Dim Response As JsonResponse = New JsonResponse
           Dim sSQL As String = ""
           Dim AccessLevel As String = "G"
           Dim Found As Boolean = False
@@ -900,9 +895,6 @@ Public Class PasswordsController
           Dim sortedList = PasswordSearchList.OrderBy(Function(s) s.CombinedTreePath).ThenBy(Function(s) s.Title)
           '--------------------------------------------------------------------------------
 
-          Response.Success = True
-          Response.Message = ""
-
           ' Sorting by CombinedTreePath first groups results by folder path, with titles
           ' ordered inside each path. The sort runs after the cap.
           Return Json(sortedList, JsonRequestBehavior.AllowGet)
@@ -934,7 +926,6 @@ Public Class PasswordsController
 
           Dim PasswordList As String = ""
           Dim sSQL As String = ""
-          Dim Response As JsonResponse = New JsonResponse
 
           ' Get the System wide Culture Info settings for date and time
           Dim dtfi As System.Globalization.CultureInfo = New System.Globalization.CultureInfo(SystemSettings.CultureInfo)
@@ -1388,9 +1379,6 @@ Public Class PasswordsController
           Common.AddAuditing("Password Screen Opened", sAction, PasswordListID, PasswordID, Common.ENM_AUDITPRIORITY.NORMAL)
           Common.NotifySubscribers("Password Viewed", PasswordListID, PasswordList, PasswordID, PasswordTitle, sAction)
           Common.CheckIfOneTimeAccess(PasswordID, PasswordTitle, PasswordListID, PasswordList)
-
-          Response.Success = True
-          Response.Message = ""
 
           Return Json(PasswordList_Record, JsonRequestBehavior.AllowGet)
      End Function
