@@ -19,11 +19,6 @@ Public Class DuoTests
         Next
     End Sub
 
-    Private Shared Function NewSite() As SiteClient
-        Dim site = SiteClient.Opened()
-        Return site
-    End Function
-
     Private Shared Function Send(site As SiteClient, action As String, userName As String, Optional passcode As String = "", Optional device As String = "") As Dictionary(Of String, Object)
         Return site.PostJson("/Account/" & action, "Username", userName, "Passcode", passcode, "SelectedDeviceId", device)
     End Function
@@ -42,7 +37,7 @@ Public Class DuoTests
 
     <Fact>
     Public Sub PushAcceptedOnThePhoneSignsIn()
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Assert.Equal("Push Notification Sent", Send(site, "SendDuoPush", "duo.one")("Message"))
         Assert.Equal("Waiting for Acceptance", site.PostJson("/Account/LoginDuoPush")("Message"))
         PhoneAnswers("duo.one", "allow")
@@ -53,7 +48,7 @@ Public Class DuoTests
 
     <Fact>
     Public Sub PhoneCallAnsweredSignsIn()
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Assert.Equal("Phone Call Connected", Send(site, "SendDuoCall", "duo.one")("Message"))
         Assert.Equal("Waiting for Phone Call to be Accepted", site.PostJson("/Account/LoginDuoCall")("Message"))
         PhoneAnswers("duo.one", "allow")
@@ -62,7 +57,7 @@ Public Class DuoTests
 
     <Fact>
     Public Sub DeniedPushAndCallFailAndAreAudited()
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Send(site, "SendDuoPush", "duo.one")
         PhoneAnswers("duo.one", "deny")
         Assert.Equal("Dou Authentication Failed", site.PostJson("/Account/LoginDuoPush")("Message"))
@@ -75,7 +70,7 @@ Public Class DuoTests
 
     <Fact>
     Public Sub TextedPasscodeSignsIn()
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Assert.Equal("SMS Sent", Send(site, "SendDuoSMS", "duo.one")("Message"))
         Dim passcode = Phone("sms?user=duo.one")
         Assert.Equal(Incorrect, site.PostJson("/Account/LoginDuoSMS", "Username", "duo.one", "Passcode", "000000x")("Message"))
@@ -87,13 +82,13 @@ Public Class DuoTests
     <Fact>
     Public Sub PasscodeSignsInOnce()
         Dim passcode = Phone("token?user=duo.one")
-        Assert.True(Send(NewSite(), "SendPasscode", "duo.one", passcode)("Success"))
-        Assert.Equal(Incorrect, Send(NewSite(), "SendPasscode", "duo.one", passcode)("Message"))
+        Assert.True(Send(SiteClient.Opened(), "SendPasscode", "duo.one", passcode)("Success"))
+        Assert.Equal(Incorrect, Send(SiteClient.Opened(), "SendPasscode", "duo.one", passcode)("Message"))
     End Sub
 
     <Fact>
     Public Sub TwoDeviceUserChoosesADevice()
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Dim list = site.Post("/Account/SendDuoPush", "Username", "duo.two", "Passcode", "", "SelectedDeviceId", "")
         Assert.Contains("+61 400 000 201", list)
         Assert.Contains("UseThisDevice(&#34;DPTWO0000000000000002&#34;,&#34;push&#34;)", list)
@@ -105,7 +100,7 @@ Public Class DuoTests
     <Fact>
     Public Sub SecondStepAfterFormsPassword()
         Db.Setting("MobileAuthenticationOption", 14)
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Assert.True(site.PostJson("/Account/FormLogin", "UserID", "duoone", "Password", "Forms-Pass1")("Success"))
         Assert.Contains("value=""duo.one""", site.Get("/Account/LoginDuoPushPost"))
         Send(site, "SendDuoPush", "duo.one")
@@ -115,25 +110,25 @@ Public Class DuoTests
 
     <Fact>
     Public Sub BlankUnknownAndDeniedUsersAreRefused()
-        Assert.Equal("Username cannot be blank.", Send(NewSite(), "SendDuoPush", "")("Message"))
-        Assert.Equal(Incorrect, Send(NewSite(), "SendDuoSMS", "duo.nobody")("Message"))
+        Assert.Equal("Username cannot be blank.", Send(SiteClient.Opened(), "SendDuoPush", "")("Message"))
+        Assert.Equal(Incorrect, Send(SiteClient.Opened(), "SendDuoSMS", "duo.nobody")("Message"))
         Assert.Contains("This Duo Username is not currently recorded in the database.", Db.LastAudit())
-        Assert.Equal(Incorrect, Send(NewSite(), "SendDuoPush", "duo.denied")("Message"))
+        Assert.Equal(Incorrect, Send(SiteClient.Opened(), "SendDuoPush", "duo.denied")("Message"))
         Assert.Contains("Failed 'Duo Push Authentication' login attempt for UserID 'duo.denied'", Db.LastAudit())
-        Assert.Equal("Push Not Sent Yet", NewSite().PostJson("/Account/LoginDuoPush")("Message"))
+        Assert.Equal("Push Not Sent Yet", SiteClient.Opened().PostJson("/Account/LoginDuoPush")("Message"))
     End Sub
 
     <Fact>
     Public Sub EmptyApiHostIsRefused()
         Db.Setting("DuoAPIHostName", "")
         For Each action In {"SendDuoPush", "SendDuoSMS", "SendDuoCall", "LoginDuoSMS", "SendPasscode"}
-            Assert.Equal("Duo API Host not specified.", Send(NewSite(), action, "duo.one", "123456")("Message"))
+            Assert.Equal("Duo API Host not specified.", Send(SiteClient.Opened(), action, "duo.one", "123456")("Message"))
         Next
     End Sub
 
     <Fact>
     Public Sub AnApprovedTransactionSignsInNoOtherName()
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Send(site, "SendDuoPush", "duo.one")
         PhoneAnswers("duo.one", "allow")
         Assert.True(site.PostJson("/Account/LoginDuoPush")("Success"))
@@ -149,7 +144,7 @@ Public Class DuoTests
     <Fact>
     Public Sub PushesStopAtTheLockout()
         Db.Setting("MobileBrutForceAttempts", 2)
-        Dim site = NewSite()
+        Dim site = SiteClient.Opened()
         Send(site, "SendDuoPush", "")
         For Each userName In {"", "", "duo.one"}
             Assert.Equal("Brute Force Lockout.", Send(site, "SendDuoPush", userName)("Message"))

@@ -6,8 +6,7 @@ Public Class FormsSignInTests
         Db.Setting("MobileAuthenticationOption", authenticationOption)
         Db.Setting("FormsBasedAuthentication", If(forms, 1, 0))
         Db.AddUser("formuser", password:="S3cret!", pin:="2468")
-        Dim client = SiteClient.Opened()
-        Return client
+        Return SiteClient.Opened()
     End Function
 
     <Fact>
